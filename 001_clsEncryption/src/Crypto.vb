@@ -149,11 +149,7 @@ Public Class Crypto
         CsStream.Write(bytin, 0, bytin.Length)
         CsStream.FlushFinalBlock()
         Dim bytOut() As Byte = MsStream.ToArray
-        Dim sbOut As New StringBuilder
-        For iPtr = 0 To UBound(bytOut)
-            sbOut.Append(Chr(bytOut(iPtr)))
-        Next
-        strPlain = sbOut.ToString
+        strPlain = System.Text.Encoding.UTF8.GetString(bytOut)
     End Sub
 
     Private Function ProcessFile(ByVal moOperation As Mode) As Boolean

@@ -320,8 +320,8 @@ Public Class OLEDatabase
 		' *** Create a new connection object to the database file.                                    *
 		dConnection = New OleDbConnection(dStrings)
 		oData.dDataAdapter = New OleDbDataAdapter(oData.dSQL, dConnection)
-		' Rows from an earlier query are removed first, so Fill does not add to them.
-		oData.dDataSet.Clear()
+		' Each query fills a new DataSet, so a DataSet handed out earlier keeps its rows.
+		oData.dDataSet = New DataSet()
 
 		Try
 			' *** Open the database.                                                                  *
