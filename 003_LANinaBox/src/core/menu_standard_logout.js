@@ -1,0 +1,1 @@
+<p><a href="/home">Home</a> | <a href="/ladder">Ladder</a> | <a href="/matches">Matches</a> | <a href="/files">Files</a> | <a href="/rules">Rules</a> | <a href="/information">Information</a> | <a href="/join">Join</a> | <a href="/about">About</a></p>
