@@ -378,6 +378,7 @@ Partial Public Class Construction
 
             Else
 
+                Data_Base.Update_Player(CInt(Get_Post_Var("playerid", data.Cookie.value)), Name, Passwd1, ICQ, Url)
                 answer = answer & "Success!<p>Updated as " & Html_Encode(Name) & "," & Html_Encode(Passwd1) & "," & Html_Encode(ICQ) & "," & Html_Encode(Url)
 
             End If

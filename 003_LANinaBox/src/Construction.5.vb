@@ -192,6 +192,7 @@ Partial Public Class Construction
 					body = "<h1>Add file</h1><p>" & vbNewLine
 					body += "You need to point to a file."
 				Else
+					Data_Base.Add_Link(ServerID, name, description, url)
 					body = "<h1>Add file</h1><p>" & vbNewLine
 					body += "The file was added to the list<p>" & vbNewLine
 					body += "  <table width=""319"" border=""0"">" & vbNewLine

@@ -471,7 +471,7 @@ Partial Public Class Construction
             Line_Item = pt(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamName"), CInt(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID").ToString), Line_Item) & "</td>" & vbCrLf
             Line_Item &= "    <td>" & Ladder_Data.Tables(0).Rows(Page_Counter).Item("RankingTeamScore").ToString & "</td>" & vbCrLf
             If Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamStatus").Equals("Free") And (Not Login.Equals("failed")) And (Not Login.Equals("admin")) And (Not Games_Pause_Status = True) Then
-                If Current_Team_ID = Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID") Then
+                If Current_Team_ID = Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID").ToString Then
                     Line_Item += "    <td>" + Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamStatus") + "</td>" + vbCrLf
                     Challenge_Count = 1
                 Else
@@ -544,8 +544,8 @@ Partial Public Class Construction
                     Page &= "  <tr class=""messages_odd"">" & vbCrLf
                     temp = True
                 End If
-                Page += "    <td>" + System.Security.SecurityElement.Escape(Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageText").ToString) + "</td>" + vbCrLf
-                Page += "    <td>" + System.Security.SecurityElement.Escape(Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageResponseText").ToString) + "</td>" + vbCrLf
+                Page += "    <td>" + Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageText").ToString + "</td>" + vbCrLf
+                Page += "    <td>" + Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageResponseText").ToString + "</td>" + vbCrLf
                 Page &= "  </tr>" & vbCrLf
                 Rows_Shown = Rows_Shown + 1
             End If

@@ -221,6 +221,19 @@ Public Class Dbase
 
     End Function
 
+    Public Function Add_Link(ByVal ServerID As Integer, ByVal LinkName As String, ByVal LinkDescription As String, ByVal LinkURL As String) As Boolean
+        ' Save sends the new row through the command builder, with its values as parameters.
+        Dim Link As DataRow = Get_Files(ServerID).Tables(0).NewRow()
+        Link("LinkServerID") = ServerID
+        Link("LinkName") = LinkName
+        Link("LinkDescription") = LinkDescription
+        Link("LinkURL") = LinkURL
+        Link.Table.Rows.Add(Link)
+        myDb.Save()
+        Return True
+
+    End Function
+
     Public Function Challenge(ByVal ServerID As Integer, ByVal RoundChallenger As Integer, ByVal RoundDefender As Integer, ByVal RoundGameServer As String, ByVal RoundTime As String, ByVal RoundClientPassword As String, ByVal RoundAdminPassword As String, ByVal RoundNotes As String) As Boolean
 
         With myDb
@@ -696,6 +709,22 @@ Public Class Dbase
         Dim iPlayerID As Integer = Get_Player_ID(ServerID, PlayerNick, PlayerPassword)
 
         Return iPlayerID
+
+    End Function
+
+    Public Function Update_Player(ByVal PlayerID As Integer, ByVal PlayerNick As String, ByVal PlayerPassword As String, ByVal PlayerICQ As String, ByVal PlayerURL As String) As Boolean
+        ' Save sends the changed row through the command builder, with its values as parameters.
+        With myDb
+            .SQL = "SELECT * FROM Players;"
+            .ExecSQL()
+            Dim Player As DataRow = .Data.dDataSet.Tables(0).Rows.Find(PlayerID)
+            Player("PlayerNick") = PlayerNick
+            Player("PlayerPassword") = PlayerPassword
+            Player("PlayerICQ") = PlayerICQ
+            Player("PlayerURL") = PlayerURL
+            .Save()
+        End With
+        Return True
 
     End Function
 

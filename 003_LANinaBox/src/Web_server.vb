@@ -63,8 +63,8 @@ Public Class Web_server
 			Try
 				Dim ReceivedString As String = ""
 				Receive.Initialize()
-				' The decoding below converts the whole buffer, so clearing it keeps bytes from an
-				' earlier, longer request out of this one.
+				' Only the bytes that each read receives are decoded below, so no byte of an earlier
+				' request or of the cleared buffer reaches this one.
 				System.Array.Clear(Receive, 0, 4096)
 
 
@@ -75,13 +75,13 @@ Public Class Web_server
 				End While
 
 				l_ClientDataSocket = l_HTTPListener.AcceptSocket
-				l_ClientDataSocket.Receive(Receive, 4096, SocketFlags.None)
+				Dim Received_bytes As Integer = l_ClientDataSocket.Receive(Receive, 4096, SocketFlags.None)
 
-				ReceivedString = System.Text.Encoding.ASCII.GetString(Receive)
+				ReceivedString = System.Text.Encoding.ASCII.GetString(Receive, 0, Received_bytes)
 				' Only bytes that have already arrived are read; it does not wait for more.
 				While (l_ClientDataSocket.Available > 0)
-					l_ClientDataSocket.Receive(Receive, 4096, SocketFlags.None)
-					ReceivedString &= System.Text.Encoding.ASCII.GetString(Receive)
+					Received_bytes = l_ClientDataSocket.Receive(Receive, 4096, SocketFlags.None)
+					ReceivedString &= System.Text.Encoding.ASCII.GetString(Receive, 0, Received_bytes)
 				End While
 
 				Start_time = Now.Ticks

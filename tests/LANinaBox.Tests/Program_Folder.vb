@@ -12,7 +12,7 @@ Public Module Program_Folder
         IO.File.Delete("LIAB.mdb")
     End Sub
 
-    ' Runs SQL on LIAB.mdb and gives the number of rows of a SELECT.
+    ' The number of rows that a SELECT on LIAB.mdb gives.
     Public Function Count(ByVal sql As String) As Integer
         Dim myDb As New DBClass.OLEDatabase
         myDb.Filename = "LIAB.mdb"
@@ -20,9 +20,5 @@ Public Module Program_Folder
         myDb.ExecSQL()
         Return myDb.RecordCount
     End Function
-
-    Public Sub Run(ByVal sql As String)
-        Count(sql)
-    End Sub
 
 End Module

@@ -21,7 +21,7 @@ Public Class StartTests
             Data_Base.Challenge(Server, Team_ID, Team_ID, "game server", "now", "", "", "")
             Data_Base.Send_Message(Server, "hello", Team_ID, Team_ID, Player_ID, 202, "", 202, "")
             Data_Base.Add_News(Server, "heading", "body")
-            Run("INSERT INTO Links ( LinkServerID, LinkName, LinkURL ) VALUES (" & Server & ", 'map', 'http://files/map.zip')")
+            Data_Base.Add_Link(Server, "map", "", "http://files/map.zip")
         Next
 
         Start.Main({"delete", "1"})
@@ -39,30 +39,41 @@ Public Class StartTests
         Next
     End Sub
 
+    ' Two competitions served on free loopback ports: the welcome page lists both, and a posted
+    ' form's last field arrives without the rest of the receive buffer.
     <Fact>
-    Public Sub ServedCompetitionAnswersOverLoopback()
+    Public Sub ServedCompetitionsAnswerOverLoopback()
         Use_New_Database()
-        Dim Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Free.Start()
-        Dim Port As Integer = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
-        Free.Stop()
-        Start.Main({"add", "1", "Quake", Port.ToString(), "2"})
+        Dim Ports As New List(Of Integer)
+        For Server As Integer = 1 To 2
+            Dim Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            Free.Start()
+            Ports.Add(CType(Free.LocalEndpoint, Net.IPEndPoint).Port)
+            Free.Stop()
+            Start.Main({"add", Server.ToString(), "Ladder" & Server, Ports(Server - 1).ToString(), "2"})
+        Next
         Start.Serve()
 
-        Dim Reply As String = ""
+        Dim Welcome As String = Ask(Ports(1), "GET / HTTP/1.0" & vbCrLf & vbCrLf)
+        Assert.StartsWith("HTTP/1.0 200 Document follows", Welcome)
+        Assert.Matches(":" & Ports(0) & "/home"">Ladder1</a>", Welcome)
+        Assert.Matches(":" & Ports(1) & "/home"">Ladder2</a>", Welcome)
+        Dim Profile As String = Ask(Ports(0), "POST /edit_profile HTTP/1.0" & vbCrLf & vbCrLf & "name=zed&passwd1=a&passwd2=b&icq=&url=zed.example")
+        Assert.Contains("name=""url"" value=""zed.example"">", Profile, StringComparison.Ordinal)
+    End Sub
+
+    Private Function Ask(ByVal Port As Integer, ByVal Request As String) As String
         For Attempt As Integer = 1 To 50
             Try
                 Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
-                    Dim Request() As Byte = Text.Encoding.ASCII.GetBytes("GET /home HTTP/1.0" & vbCrLf & vbCrLf)
-                    Client.GetStream().Write(Request, 0, Request.Length)
-                    Reply = New IO.StreamReader(Client.GetStream()).ReadToEnd()
+                    Dim Bytes() As Byte = Text.Encoding.ASCII.GetBytes(Request)
+                    Client.GetStream().Write(Bytes, 0, Bytes.Length)
+                    Return New IO.StreamReader(Client.GetStream()).ReadToEnd()
                 End Using
-                Exit For
             Catch ex As Net.Sockets.SocketException
                 Threading.Thread.Sleep(100)
             End Try
         Next
-        Assert.StartsWith("HTTP/1.0 200 Document follows", Reply)
-        Assert.Contains("Top 5 ladder", Reply)
-    End Sub
+        Return ""
+    End Function
 End Class
