@@ -163,7 +163,7 @@ Partial Public Class Construction
 
         Dim Page As String
 
-        Page = Standard_Page_HTML_Header & vbCrLf & Create_cookie(cookie_name, cookie_value, "") & vbCrLf
+        Page = Standard_Page_HTML_Header & Create_cookie(cookie_name, cookie_value, "") & vbCrLf
         Page &= "<html>" & vbCrLf
         Page &= "<head>" & vbCrLf
         Page &= "<title>" & Site_Name & "</title>" & vbCrLf

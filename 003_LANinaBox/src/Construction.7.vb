@@ -406,6 +406,8 @@ Partial Public Class Construction
 				Web_File = System.Text.ASCIIEncoding.ASCII.GetBytes("404 - Document not found.")
 			End Try
 		End Try
+		' A status line and an empty line come first, as browsers take no answer without them.
+		Web_File = System.Text.ASCIIEncoding.ASCII.GetBytes("HTTP/1.0 200 Document follows" & vbCrLf & vbCrLf).Concat(Web_File).ToArray()
 	End Function
 
 	Private Function Load_Text_File(ByVal Location As String) As String

@@ -87,7 +87,9 @@ Public Class PagesTests
         Assert.Contains("You must enter your password twice.", Site.Ask("/join", "name=ann&passwd1=a&passwd2=b&icq=&url="))
         Assert.Contains("Success!", Site.Ask("/join", "name=ann&passwd1=a&passwd2=a&icq=&url="))
         Assert.Contains("already taken", Site.Ask("/join", "name=ann&passwd1=a&passwd2=a&icq=&url="))
-        Assert.Contains("Login Failed.", Site.Ask("/check_login", "name=ann&passwd=b"))
+        Dim Failed As String = Site.Ask("/check_login", "name=ann&passwd=b")
+        Assert.Matches("^HTTP/1.0 200 Document follows\r\n([^\r\n]+\r\n)*Set-Cookie: login=", Failed)
+        Assert.Contains("Login Failed.", Failed)
         Assert.Contains("Url=/player_home", Site.Ask("/check_login", "name=ann&passwd=a"))
         Assert.Contains("Url=/home", Site.Ask("/check_login", "name=admin&passwd=admin"))
         Dim Ann As String = Site.Login("ann", "a")
@@ -224,7 +226,7 @@ Public Class PagesTests
         Assert.Contains("<h1>Information</h1><p><p class=""normal_text"">", Site.Ask("/information"))
         Assert.Contains("<h1>About LAN-in-a-Box</h1>", Site.Ask("/about"))
         Assert.Contains("<ServerName>Quake</ServerName>", Site.Ask("/get_server_list"))
-        Assert.StartsWith("GIF89a", Site.Ask("/images/login.gif"))
-        Assert.Equal("404 - Document not found.", Site.Ask("/images/none.gif"))
+        Assert.Equal("HTTP/1.0 200 Document follows" & vbCrLf & vbCrLf & "GIF89a", Site.Ask("/images/login.gif").Substring(0, 39))
+        Assert.EndsWith(vbCrLf & vbCrLf & "404 - Document not found.", Site.Ask("/images/none.gif"))
     End Sub
 End Class
