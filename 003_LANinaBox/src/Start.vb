@@ -64,14 +64,15 @@ Public Module Start
         Dim Server_List As DataSet = Get_Server_List()
         Dim Server_Threads As New List(Of Thread)
         For Each Server As DataRow In Server_List.Tables("Servers").Rows
-            Dim Web As New Web_server(Create_Pages(Server_List, Server), CInt(Server("ServerPort")))
+            Dim Pages As Construction = Create_Pages(Server_List, Server)
+            Dim Web As New Web_server(Pages, CInt(Server("ServerPort")))
             Dim Server_Thread As New Thread(AddressOf Web.StartServer)
             Server_Thread.IsBackground = True
             Server_Thread.Start()
             Server_Threads.Add(Server_Thread)
-            Server("ServerAddress") = Site_IP_Address()
+            Server("ServerAddress") = Pages.Site_IP_Address
             Server("ServerStatus") = "Running"
-            Console.WriteLine("Serving " & CStr(Server("ServerName")) & " at http://" & Site_IP_Address() & ":" & CStr(Server("ServerPort")) & "/home")
+            Console.WriteLine("Serving " & CStr(Server("ServerName")) & " at http://" & Pages.Site_IP_Address & ":" & CStr(Server("ServerPort")) & "/home")
         Next
         Return Server_Threads
     End Function
