@@ -164,6 +164,7 @@ Public Class Crypto
 
         ' declare I/O Streams based on the requested
         '  operation ( Encrypt or Decrypt ) 
+        Try
         If moOperation = Mode.Encrypt Then
 
             ' define Encryption Operations 
@@ -246,10 +247,12 @@ Public Class Crypto
             csTextStream.Write(fileSeg, 0, fileSeg.Length)
         End If
 
-        'CleanUp open I/O StreamsAdd
-        fsInputStream.Close()
-        csTextStream.Close()
-        fsOutputStream.Close()
+        Finally
+            'CleanUp open I/O Streams, also when opening, reading or writing fails
+            If Not fsInputStream Is Nothing Then fsInputStream.Close()
+            If Not csTextStream Is Nothing Then csTextStream.Close()
+            If Not fsOutputStream Is Nothing Then fsOutputStream.Close()
+        End Try
         Return True
 
     End Function
