@@ -134,6 +134,9 @@ Public Class OLEDatabase
 			' *** Perform the DELETE if there are any rows deleted from the result table.               *
 			If Not dDelete Is Nothing Then oData.dDataAdapter.Update(dDelete, strTABLENAME)
 
+			' *** The rows are written, so a later Save does not send them again.                     *
+			oData.dDataSet.AcceptChanges()
+
 			' *** Signal that the operation was completed successfully.                                 *
 			blError = False
 		Catch oErr As Exception
@@ -238,10 +241,10 @@ Public Class OLEDatabase
 
 		' *** First, obtain the command by finding a space or the end of the string.                  *
 		iPos = 1
-		' The scan stops at the first space or at the last character. For "SELECT * FROM T" it
-		' stops at iPos 7, so Left(..., 6) gives "SELECT". A space found only in the last position
-		' counts as no space.
-		Do Until iPos >= Len(oData.dSQL) OrElse Mid(oData.dSQL, iPos, 1) = " "
+		' The scan stops at the first space, tab or line break, or at the last character. For
+		' "SELECT * FROM T" it stops at iPos 7, so Left(..., 6) gives "SELECT". One found only in the
+		' last position counts as none.
+		Do Until iPos >= Len(oData.dSQL) OrElse Char.IsWhiteSpace(oData.dSQL, iPos - 1)
 			iPos = iPos + 1
 		Loop
 
@@ -310,7 +313,7 @@ Public Class OLEDatabase
 		Dim dConnection As OleDbConnection
 
 		' *** Check whether we have a filename.                                                       *
-		If oData.dFileName = "" AndAlso oData.dSQL = "" Then
+		If oData.dFileName = "" OrElse oData.dSQL = "" Then
 			blError = True
 			Exit Sub
 		Else
@@ -349,7 +352,7 @@ Public Class OLEDatabase
 		blError = False
 
 		' *** Check whether we have a filename and SQL command.                                       *
-		If oData.dFileName = "" AndAlso oData.dSQL = "" Then
+		If oData.dFileName = "" OrElse oData.dSQL = "" Then
 			blError = True
 			Exit Sub
 		End If
@@ -362,8 +365,6 @@ Public Class OLEDatabase
 			If blError Then Exit Sub
 			Call ExecCommand()
 		End If
-
-		blError = False
 	End Sub
 
 	Public Property Filename() As String

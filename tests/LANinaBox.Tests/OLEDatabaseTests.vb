@@ -49,6 +49,13 @@ Public Class OLEDatabaseTests
         myDb.Data.dDataSet.Tables(0).Rows.Add(added)
         myDb.Save()
         Assert.Equal("1:bobby,3:cat", Nicks(myDb))
+        ' A second Save sends nothing that the first one wrote.
+        added = myDb.Data.dDataSet.Tables(0).NewRow()
+        added("Nick") = "dan"
+        myDb.Data.dDataSet.Tables(0).Rows.Add(added)
+        myDb.Save()
+        myDb.Save()
+        Assert.Equal("1:bobby,3:cat,4:dan", Nicks(myDb))
     End Sub
 
     <Fact>
