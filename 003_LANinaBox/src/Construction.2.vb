@@ -25,6 +25,7 @@ Partial Public Class Construction
 
             ' get team info
             Team_Name_Info = Data_Base.Get_Team2(ServerID, TeamID)
+            If Team_Name_Info.Tables(0).Rows.Count = 0 Then Return Replace(Me.Create_Standard_Page(data), Replace_String, "<h1>Team</h1><p>" & vbCrLf & "There is no such team.")
 
             ' team name
             Dim team_name As String = Team_Name_Info.Tables(0).Rows(0).Item("TeamName")
@@ -219,6 +220,9 @@ Partial Public Class Construction
                 answer = answer & "  <input type=""hidden"" name=""player_id"" value=""" & PlayerID.ToString & """>" & vbCrLf
                 answer = answer & "</form>" & vbCrLf
                 answer = answer & "<p>Click <a href=""javascript:document.join_team.submit()"">here</a> to join an existing team.</p>"
+
+                ' the new player is logged in, so that creating or joining a team knows who it is
+                Return Replace(Me.Create_Standard_Page(data, "login", New_Session(Name, Passwd1, PlayerID.ToString)), Replace_String, answer)
 
             End If
 

@@ -13,8 +13,8 @@ Partial Public Class Construction
     'It can't be in that module as it requires strings carried by the session (userid and password)
     Private Function Challenge_Team(ByVal data As data_req) As String
 
-        'Check all data is provided
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Check that the player is logged in
+        If Login_valid(data.Cookie).Equals("failed") Then
 
             Challenge_Team = "<h1>Challenge</h1>" & vbCrLf
             Challenge_Team = Challenge_Team & "You must login to issue a challenge."
@@ -83,13 +83,13 @@ Partial Public Class Construction
                             Challenge_Team = Challenge_Team & "  <table width=""100%"" border=""0"" cellspacing=""0"" cellpadding=""0"">" & vbCrLf
                             Challenge_Team = Challenge_Team & "    <tr> " & vbCrLf
                             Challenge_Team = Challenge_Team & "      <td>Challenger</td>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "      <td><b>" & challengerteam & "</b></td>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "      <td><b>" & Html_Encode(challengerteam) & "</b></td>" & vbCrLf
                             Challenge_Team = Challenge_Team & "      <td></td>" & vbCrLf
                             Challenge_Team = Challenge_Team & "    </tr>" & vbCrLf
                             Challenge_Team = Challenge_Team & "    <tr> " & vbCrLf
                             Challenge_Team = Challenge_Team & "      <td>Defender</td>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "      <td><b>" & defenderteam & "</b></td>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "       <input type=""hidden"" name=""teamid"" value=""" & defenderid.ToString & """>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "      <td><b>" & Html_Encode(defenderteam) & "</b></td>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "       <input type=""hidden"" name=""teamid"" value=""" & Html_Encode(defenderid) & """>" & vbCrLf
                             Challenge_Team = Challenge_Team & "      <td></td>" & vbCrLf
                             Challenge_Team = Challenge_Team & "    </tr>" & vbCrLf
                             Challenge_Team = Challenge_Team & "    <tr> " & vbCrLf
@@ -210,8 +210,8 @@ Partial Public Class Construction
     'Accepts a challenge
     Private Function Accept_Challenge(ByVal data As data_req) As String
 
-        'Check all data is provided
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Check that the player is logged in
+        If Login_valid(data.Cookie).Equals("failed") Then
 
             Accept_Challenge = "<h1>Challenge not accepted</h1>" & vbCrLf
             Accept_Challenge = Accept_Challenge & "You must first join as a player to join a team."
@@ -223,8 +223,10 @@ Partial Public Class Construction
 
             Dim RoundID As String
             Dim roundtime As DateTime
+            Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
-            If roundchallenger.Equals("") Or rounddefender.Equals("") Then
+            'Only the team that was challenged answers the challenge
+            If roundchallenger.Equals("") Or rounddefender.Equals("") Or Not playerteam.Equals(rounddefender) Then
 
                 Accept_Challenge = "<h1>Challenge not accepted</h1>" & vbCrLf
                 Accept_Challenge = Accept_Challenge & "You must have a challenge to accept it."
@@ -291,8 +293,8 @@ Partial Public Class Construction
 
     Private Function Decline_Challenge(ByVal data As data_req) As String
 
-        'Check all data is provided
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Check that the player is logged in
+        If Login_valid(data.Cookie).Equals("failed") Then
 
             Decline_Challenge = "<h1>Challenge declined</h1>" & vbCrLf
             Decline_Challenge = Decline_Challenge & "You are not logged in."
@@ -304,25 +306,15 @@ Partial Public Class Construction
 
             Dim Roundresult_lost As Integer
             Dim RoundID As String
+            Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
-            If roundchallenger.Equals("") Or rounddefender.Equals("") Then
+            'Only the team that was challenged answers the challenge
+            If roundchallenger.Equals("") Or rounddefender.Equals("") Or Not playerteam.Equals(rounddefender) Then
 
                 Decline_Challenge = "<h1>Challenge declined</h1>" & vbCrLf
                 Decline_Challenge = Decline_Challenge & "You must have a challenge to decline it."
 
             Else
-
-                Dim latest_messageID As String = Data_Base.Get_Latest_MessageID(ServerID, CodedMessage.challenged, CInt(roundchallenger), CInt(rounddefender))
-
-                'Send message_response to the defender
-                Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(2, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_declined, Translate_Message(CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(0, CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Now().AddMinutes(Response_required_time).ToString)
-
-                'Reset both teams to free
-                Data_Base.Change_Team_Status(CInt(roundchallenger), "Free")
-                Data_Base.Change_Team_Status(CInt(rounddefender), "Free")
-
-                Roundresult_lost = CInt(Data_Base.Get_Ranking_Score(ServerID, CInt(rounddefender)))
-                Data_Base.Set_Team_RankingScore(ServerID, CInt(rounddefender), Roundresult_lost - 5)
 
                 'Check that the challenge still exists
                 RoundID = Data_Base.Get_RoundID_For_Pending_Game(ServerID, CInt(roundchallenger), CInt(rounddefender))
@@ -332,6 +324,18 @@ Partial Public Class Construction
                     Decline_Challenge = Decline_Challenge & "There is no challenge to decline.  Check that someone hasn't already declined this challenge or a default result has been entered."
 
                 Else
+
+                    Dim latest_messageID As String = Data_Base.Get_Latest_MessageID(ServerID, CodedMessage.challenged, CInt(roundchallenger), CInt(rounddefender))
+
+                    'Send message_response to the defender
+                    Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(2, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_declined, Translate_Message(CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(0, CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Now().AddMinutes(Response_required_time).ToString)
+
+                    'Reset both teams to free
+                    Data_Base.Change_Team_Status(CInt(roundchallenger), "Free")
+                    Data_Base.Change_Team_Status(CInt(rounddefender), "Free")
+
+                    Roundresult_lost = CInt(Data_Base.Get_Ranking_Score(ServerID, CInt(rounddefender)))
+                    Data_Base.Set_Team_RankingScore(ServerID, CInt(rounddefender), Roundresult_lost - 5)
 
                     Data_Base.Accept_Result(ServerID, CInt(RoundID))
 
@@ -351,8 +355,8 @@ Partial Public Class Construction
     'Enters a new result replacing any existing ones (use challenge as this is only for teams)
     Private Function Enter_Result(ByVal data As data_req) As String
 
-        'Check all data is provided
-        If (data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed")) Then
+        'Check that the player is logged in
+        If Login_valid(data.Cookie).Equals("failed") Then
 
             Enter_Result = "<h1>Enter result</h1>" & vbCrLf
             Enter_Result = Enter_Result & "You can only enter a result in response to a challenge."
@@ -364,12 +368,14 @@ Partial Public Class Construction
 
             Dim Roundresult_win As String
             Dim Roundresult_lost As String
+            Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
             'Checking that the result fields are filled
             Roundresult_win = Get_Post_Var("roundchallengerscore", data.Post_var)
             Roundresult_lost = Get_Post_Var("rounddefenderscore", data.Post_var)
 
-            If roundchallenger.Equals("") Or rounddefender.Equals("") Then
+            'Only the two teams of the challenge enter its result
+            If roundchallenger.Equals("") Or rounddefender.Equals("") Or Not (playerteam.Equals(roundchallenger) Or playerteam.Equals(rounddefender)) Then
 
                 Enter_Result = "<h1>Enter result</h1>" & vbCrLf
                 Enter_Result = Enter_Result & "You can only enter a result in response to a challenge."
@@ -386,16 +392,16 @@ Partial Public Class Construction
                     Enter_Result = Enter_Result & "<form name=""result"" method=""post"" action=""/enter_result"" >" & vbCrLf
                     Enter_Result = Enter_Result & "  <table width=""400"" border=""0"" cellspacing=""0"" cellpadding=""0"">" & vbCrLf
                     'Hiding challenger and defender on webform
-                    Enter_Result = Enter_Result & "       <input type=""hidden"" name=""roundchallenger"" value=""" & roundchallenger.ToString & """>" & vbCrLf
-                    Enter_Result = Enter_Result & "       <input type=""hidden"" name=""rounddefender"" value=""" & rounddefender.ToString & """>" & vbCrLf
+                    Enter_Result = Enter_Result & "       <input type=""hidden"" name=""roundchallenger"" value=""" & Html_Encode(roundchallenger) & """>" & vbCrLf
+                    Enter_Result = Enter_Result & "       <input type=""hidden"" name=""rounddefender"" value=""" & Html_Encode(rounddefender) & """>" & vbCrLf
                     Enter_Result = Enter_Result & "    <tr>" & vbCrLf
-                    Enter_Result = Enter_Result & "      <td>" & TeamNameWinner & "</td>" & vbCrLf
+                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameWinner) & "</td>" & vbCrLf
                     Enter_Result = Enter_Result & "      <td>" & vbCrLf
                     Enter_Result = Enter_Result & "        <input type=""text"" name=""roundchallengerscore"" value=""0"">" & vbCrLf
                     Enter_Result = Enter_Result & "      </td>" & vbCrLf
                     Enter_Result = Enter_Result & "    </tr>" & vbCrLf
                     Enter_Result = Enter_Result & "    <tr>" & vbCrLf
-                    Enter_Result = Enter_Result & "      <td>" & TeamNameLooser & "</td>" & vbCrLf
+                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameLooser) & "</td>" & vbCrLf
                     Enter_Result = Enter_Result & "      <td>" & vbCrLf
                     Enter_Result = Enter_Result & "        <input type=""text"" name=""rounddefenderscore"" value=""0"">" & vbCrLf
                     Enter_Result = Enter_Result & "      </td>" & vbCrLf
@@ -435,8 +441,8 @@ Partial Public Class Construction
                             Dim Result_Message As String = Translate_Message(CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0)
 
                             Dim Result As String = Translate_Message_Response(0, CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0) & _
-                                                      "<br>" & challenger & " " & Roundresult_win.ToString & _
-                                                      ", " & defender & " " & Roundresult_lost.ToString
+                                                      "<br>" & Html_Encode(challenger) & " " & Roundresult_win.ToString & _
+                                                      ", " & Html_Encode(defender) & " " & Roundresult_lost.ToString
 
 
                             'Send message_response to the defender & the challenger
@@ -450,7 +456,7 @@ Partial Public Class Construction
                             Enter_Result = Enter_Result & "<p>If the result is not confirmed by " & Format(Now.AddMinutes(CDbl(Data_Base.Get_Server_TTR(ServerID))), "hh:mm tt d MMM yyyy").ToString & ", it is automatically accepted and your team will be free to challenge again."
 
 
-                        Catch exception As System.Exception
+                        Catch exception As System.Exception When Not IsNumeric(Roundresult_win) Or Not IsNumeric(Roundresult_lost)
 
 
                             Enter_Result = "<h1>Enter result</h1>" & vbCrLf

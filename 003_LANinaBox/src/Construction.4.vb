@@ -3,12 +3,12 @@ Partial Public Class Construction
     Private Function Accept_Result(ByVal data As data_req) As String
 
         Dim svr_message As String, round_ID As String, reply_string As String
-        Dim team_one_ID As String, team_two_ID As String, LastMessageID As String
+        Dim team_one_ID As String, team_two_ID As String, LastMessageID As String, player_team_ID As String
         Dim ds As New DataSet
         Dim score_one As String, score_two As String
 
-        'Validate data.
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Validate the login.
+        If Login_valid(data.Cookie).Equals("failed") Then
             svr_message = "<h1>Enter result</h1>" & vbCrLf
             svr_message = svr_message & "You can only accept a result in response to a challenge."
             'Create and return the page.
@@ -20,9 +20,10 @@ Partial Public Class Construction
         'Get the team IDs.
         team_one_ID = Get_Post_Var("roundchallenger", data.Post_var)
         team_two_ID = Get_Post_Var("rounddefender", data.Post_var)
+        player_team_ID = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
-        'Validate data.
-        If team_one_ID.Equals("") Or team_two_ID.Equals("") Then
+        'Validate data: a challenge of the player's team.
+        If team_one_ID.Equals("") Or team_two_ID.Equals("") Or Not (player_team_ID.Equals(team_one_ID) Or player_team_ID.Equals(team_two_ID)) Then
             svr_message = "<h1>Enter result</h1>" & vbCrLf
             svr_message = svr_message & "You can only accept a result in response to a challenge."
             'Create and return the page.
@@ -73,8 +74,8 @@ Partial Public Class Construction
             message_ids.I_will_pick_up_the_phone, msg2, _
             CInt(team_one_ID), CInt(team_two_ID), _
             message_ids.I_will_pick_up_the_phone, _
-            msg1 & "<br>" & team1_name & " " & score_one.ToString _
-            & ", " & team2_name & " " & score_two.ToString, _
+            msg1 & "<br>" & Html_Encode(team1_name) & " " & score_one.ToString _
+            & ", " & Html_Encode(team2_name) & " " & score_two.ToString, _
             Translate_Message_Response(message_responses.No_Response_Needed, _
             message_ids.Thank_you, CInt(team_two_ID), CInt(team_one_ID), 0), _
             Now.AddMinutes(Response_required_time).ToString)
@@ -118,10 +119,10 @@ Partial Public Class Construction
     Private Function Decline_Result(ByVal data As data_req) As String
 
         Dim svr_message As String, round_ID As String, reply_string As String
-        Dim team_one_ID As String, team_two_ID As String, LastMessageID As String
+        Dim team_one_ID As String, team_two_ID As String, LastMessageID As String, player_team_ID As String
 
-        'Validate data.
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Validate the login.
+        If Login_valid(data.Cookie).Equals("failed") Then
             svr_message = "<h1>Enter result</h1>" & vbCrLf
             svr_message = svr_message & "You can only dispute a result in response to a challenge."
             'Create and return the page.
@@ -133,9 +134,10 @@ Partial Public Class Construction
         'Get the team IDs.
         team_one_ID = Get_Post_Var("roundchallenger", data.Post_var)
         team_two_ID = Get_Post_Var("rounddefender", data.Post_var)
+        player_team_ID = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
-        'Validate data.
-        If team_one_ID.Equals("") Or team_two_ID.Equals("") Then
+        'Validate data: a challenge of the player's team.
+        If team_one_ID.Equals("") Or team_two_ID.Equals("") Or Not (player_team_ID.Equals(team_one_ID) Or player_team_ID.Equals(team_two_ID)) Then
             svr_message = "<h1>Enter result</h1>" & vbCrLf
             svr_message = svr_message & "You can only dispute a result in response to a challenge."
             'Create and return the page.
@@ -224,13 +226,13 @@ Partial Public Class Construction
         svr_message = "<h1>Current Challenge</h1>" & vbCrLf
         svr_message = svr_message & "<b>" & ds.Tables(0).Rows(0).Item("RoundStatus") & "</b>"
         svr_message = svr_message & "<table width=" & Chr(34) & "400" & Chr(34) & " border=" & Chr(34) & "0" & Chr(34) & ">"
-        svr_message = svr_message & "<tr><td>Challenger</td><td>" & Data_Base.Get_Team_Name_by_TeamID(ServerID, team_one_ID) & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Defender</td><td>" & Data_Base.Get_Team_Name_by_TeamID(ServerID, team_two_ID) & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Time</td><td>" & round_time & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Game Server</td><td>" & server & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Client Password</td><td>" & password & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Admin Password</td><td>" & adminpassword & "</td></tr>"
-        svr_message = svr_message & "<tr><td>Notes (map, server settings, etc)</td><td>" & notes & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Challenger</td><td>" & Html_Encode(Data_Base.Get_Team_Name_by_TeamID(ServerID, team_one_ID)) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Defender</td><td>" & Html_Encode(Data_Base.Get_Team_Name_by_TeamID(ServerID, team_two_ID)) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Time</td><td>" & Html_Encode(round_time) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Game Server</td><td>" & Html_Encode(server) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Client Password</td><td>" & Html_Encode(password) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Admin Password</td><td>" & Html_Encode(adminpassword) & "</td></tr>"
+        svr_message = svr_message & "<tr><td>Notes (map, server settings, etc)</td><td>" & Html_Encode(notes) & "</td></tr>"
         svr_message = svr_message & "</tr></table>"
 
 
@@ -343,16 +345,16 @@ Partial Public Class Construction
         Dim Team_name As String
         Team_name = ds2.Tables(0).Rows(0).Item("TeamName")
 
-        reply_string = "<h1>My Team - " & Team_name & "</h1>" & vbCrLf
+        reply_string = "<h1>My Team - " & Html_Encode(Team_name) & "</h1>" & vbCrLf
         reply_string = reply_string & "<p><b>Team Profile</b> " & vbCrLf
         reply_string = reply_string & "<table width=100% border=0 cellspacing=0 cellpadding=0>" & vbCrLf
         reply_string = reply_string & "  <tr> " & vbCrLf
         reply_string = reply_string & "    <td width=100>Team Name:</td>" & vbCrLf
-        reply_string = reply_string & "    <td>" & Team_name & "</td>" & vbCrLf
+        reply_string = reply_string & "    <td>" & Html_Encode(Team_name) & "</td>" & vbCrLf
         reply_string = reply_string & "  </tr>" & vbCrLf
         reply_string = reply_string & "  <tr> " & vbCrLf
         reply_string = reply_string & "    <td width=100>Tag:</td>" & vbCrLf
-        reply_string = reply_string & "    <td>" & ds2.Tables(0).Rows(0).Item("TeamTag") & "</td>" & vbCrLf
+        reply_string = reply_string & "    <td>" & Html_Encode(ds2.Tables(0).Rows(0).Item("TeamTag")) & "</td>" & vbCrLf
         reply_string = reply_string & "  </tr>" & vbCrLf
         reply_string = reply_string & "  <tr> " & vbCrLf
         reply_string = reply_string & "    <td width=100>Captian:</td>" & vbCrLf
@@ -360,7 +362,7 @@ Partial Public Class Construction
         reply_string = reply_string & "  </tr>" & vbCrLf
         reply_string = reply_string & "  <tr> " & vbCrLf
         reply_string = reply_string & "    <td width=100>Description:</td>" & vbCrLf
-        reply_string = reply_string & "    <td>" & ds2.Tables(0).Rows(0).Item("TeamNotes") & "</td>" & vbCrLf
+        reply_string = reply_string & "    <td>" & Html_Encode(ds2.Tables(0).Rows(0).Item("TeamNotes")) & "</td>" & vbCrLf
         reply_string = reply_string & "  </tr>" & vbCrLf
         reply_string = reply_string & "</table>" & vbCrLf
         reply_string = reply_string & "<p>" & vbCrLf
@@ -397,8 +399,8 @@ Partial Public Class Construction
         Dim svr_message As String, team_name As String, password_1 As String, password_2 As String, team_ID As String
         Dim player_id As String, team_tag As String, team_desc As String, reply_string As String, team_url As String
 
-        'Validate data.
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Validate the login.
+        If Login_valid(data.Cookie).Equals("failed") Then
             svr_message = "<h1>Create a new team</h1>" & vbCrLf
             svr_message = svr_message & "You must first join to create a team."
             'Create and return the page.
@@ -411,10 +413,8 @@ Partial Public Class Construction
         team_name = Get_Post_Var("name", data.Post_var)
         password_1 = Get_Post_Var("passwd1", data.Post_var)
         password_2 = Get_Post_Var("passwd2", data.Post_var)
-        player_id = Get_Post_Var("player_id", data.Post_var)
-        If player_id.Equals("") Then
-            player_id = Get_Post_Var("playerid", data.Cookie.value)
-        End If
+        'The captain is the logged in player.
+        player_id = Get_Post_Var("playerid", data.Cookie.value)
         team_tag = Get_Post_Var("tag", data.Post_var)
         team_desc = Get_Post_Var("description", data.Post_var)
         team_url = Get_Post_Var("url", data.Post_var)
@@ -437,8 +437,8 @@ Partial Public Class Construction
                 svr_message = svr_message & "The team name is already taken.  Choose a different name."
             End If
             svr_message = svr_message & "<form name=" & Chr(34) & "form1" & Chr(34) & " method=" & Chr(34) & "post" & Chr(34) & " action=" & Chr(34) & "/new_team" & Chr(34) & "><table width=" & Chr(34) & "100" & Chr(34) & " border=" & Chr(34) & "0" & Chr(34) & ">"
-            svr_message = svr_message & "<input type=" & Chr(34) & "hidden" & Chr(34) & " name=" & Chr(34) & "player_id" & Chr(34) & " value=" & Chr(34) & player_id & Chr(34) & ">" & vbCrLf
-            svr_message = svr_message & "<tr><td>Team Name</td><td><input type=" & Chr(34) & "text" & Chr(34) & " name=" & Chr(34) & "name" & Chr(34) & " value=" & Chr(34) & team_name & Chr(34) & "></td></tr>"
+            svr_message = svr_message & "<input type=" & Chr(34) & "hidden" & Chr(34) & " name=" & Chr(34) & "player_id" & Chr(34) & " value=" & Chr(34) & Html_Encode(player_id) & Chr(34) & ">" & vbCrLf
+            svr_message = svr_message & "<tr><td>Team Name</td><td><input type=" & Chr(34) & "text" & Chr(34) & " name=" & Chr(34) & "name" & Chr(34) & " value=" & Chr(34) & Html_Encode(team_name) & Chr(34) & "></td></tr>"
             svr_message = svr_message & "<tr><td>Tag</td><td><input type=" & Chr(34) & "text" & Chr(34) & " name=" & Chr(34) & "tag" & Chr(34) & "></td></tr>"
             svr_message = svr_message & "<tr><td>Description</td><td><input type=" & Chr(34) & "text" & Chr(34) & " name=" & Chr(34) & "description" & Chr(34) & "></td></tr>"
             svr_message = svr_message & "<tr><td>URL</td><td><input type=" & Chr(34) & "text" & Chr(34) & " name=" & Chr(34) & "url" & Chr(34) & "></td></tr>"
@@ -484,8 +484,8 @@ Partial Public Class Construction
         Dim team As String, password_1 As String, svr_message As String, i As Integer, DS As New DataSet, player_id As String
         Dim reply_string As String
 
-        'Accept the post data.
-        If data.Post_var.Equals("") And Login_valid(data.Cookie).Equals("failed") Then
+        'Accept the post data of a logged in player.
+        If Login_valid(data.Cookie).Equals("failed") Then
             svr_message = "<h1>Join a Team</h1>" & vbCrLf
             svr_message = svr_message & "You must first join as a player to join a team."
             'Create and return the page.
@@ -496,11 +496,8 @@ Partial Public Class Construction
 
         team = Get_Post_Var("teamid", data.Post_var)
         password_1 = Get_Post_Var("passwd1", data.Post_var)
-        player_id = Get_Post_Var("player_id", data.Post_var)
-
-        If player_id.Equals("") Then
-            player_id = Get_Post_Var("playerid", data.Cookie.value)
-        End If
+        'The player who joins is the logged in player.
+        player_id = Get_Post_Var("playerid", data.Cookie.value)
 
         'Is player forgetting to leave one team before joining another.
         If Not Data_Base.Get_Team_Name(ServerID, player_id).Equals("") Then
@@ -524,7 +521,7 @@ Partial Public Class Construction
             DS = Data_Base.Get_Teams_for_Server(ServerID)
             svr_message = svr_message & "  <select name=" & Chr(34) & "teamid" & Chr(34) & ">" & vbCrLf
             For i = 0 To DS.Tables(0).Rows.Count - 1
-                svr_message = svr_message & "    <option value=" & Chr(34) & DS.Tables(0).Rows(i).Item("TeamID").ToString & Chr(34) & ">" & DS.Tables(0).Rows(i).Item("TeamName") & "</option>" & vbCrLf
+                svr_message = svr_message & "    <option value=" & Chr(34) & DS.Tables(0).Rows(i).Item("TeamID").ToString & Chr(34) & ">" & Html_Encode(DS.Tables(0).Rows(i).Item("TeamName")) & "</option>" & vbCrLf
             Next
             svr_message = svr_message & "  </td></select>"
             svr_message = svr_message & "<tr><td>Password</td><td><input type=" & Chr(34) & "password" & Chr(34) & " name=" & Chr(34) & "passwd1" & Chr(34) & "></td></tr>"

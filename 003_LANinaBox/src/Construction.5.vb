@@ -47,6 +47,9 @@ Partial Public Class Construction
 					'successful at adding news
 					body = "<h1>Post News</h1>" & vbNewLine
 					body += "The news item has been posted."
+				Else
+					body = "<h1>Post News</h1>" & vbNewLine
+					body += "There was a problem in posting the news."
 				End If
 			End If
 		Else
@@ -274,7 +277,7 @@ Partial Public Class Construction
 				team1 = dispute_data.Tables(0).Rows(index).Item("RoundDefender")
 				team1_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team2)
 				team2_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team1)
-				body += "<p>" & team1_name & " v. " & team2_name & " - "
+				body += "<p>" & Encode_html(team1_name) & " v. " & Encode_html(team2_name) & " - "
 				body += "<a href=""javascript:document.dispute" & index.ToString & ".submit()"">RESOLVE</a></p>"
 			Next
 		Else
@@ -316,19 +319,19 @@ Partial Public Class Construction
 						dispute_data = Data_Base.Get_Disputed_Results(ServerID)
 						Dim index, team1, team2, team1_score, team2_score As Integer
 						Dim team1_name, team2_name As String
-						index = 0
+						index = -1
 						team1 = 0
 						team2 = 0
 						team1_score = 0
 						team2_score = 0
-						' If no row matches roundid, index stays 0 and the first disputed round is
-						' used. If several rows match, the last one wins. An empty table makes
-						' Rows(index) throw.
+						' If no row matches roundid, as for a round that is already resolved, there is
+						' nothing to resolve. If several rows match, the last one wins.
 						For row As Integer = 0 To dispute_data.Tables(0).Rows.Count - 1
 							If dispute_data.Tables(0).Rows(row).Item("RoundID").ToString = roundid Then
 								index = row
 							End If
 						Next
+						If index = -1 Then Return Replace(Create_Standard_Page(data), Replace_String, body & "<p>There is no such dispute to resolve.</p>" & vbNewLine)
 						team1 = dispute_data.Tables(0).Rows(index).Item("RoundChallenger")
 						team2 = dispute_data.Tables(0).Rows(index).Item("RoundDefender")
 						team1_score = dispute_data.Tables(0).Rows(index).Item("RoundChallengerScore")
@@ -343,7 +346,7 @@ Partial Public Class Construction
 						body += "  <input type=""hidden"" name=""roundid"" value=""" & Encode_html(roundid) & """>" & vbNewLine
 						body += "  <table width=""100"" border=""0"">" & vbNewLine
 						body += "    <tr> " & vbNewLine
-						body += "      <td>" & team1_name & "</td>" & vbNewLine
+						body += "      <td>" & Encode_html(team1_name) & "</td>" & vbNewLine
 						body += "      <td>" & vbNewLine
 						body += "        <input type=""text"" name=""result1"" value=""" & team1_score.ToString & """>" & vbNewLine
 						body += "      </td>" & vbNewLine
@@ -353,7 +356,7 @@ Partial Public Class Construction
 						body += "      <td>&nbsp;</td>" & vbNewLine
 						body += "    </tr>" & vbNewLine
 						body += "    <tr> " & vbNewLine
-						body += "      <td>" & team2_name & "</td>" & vbNewLine
+						body += "      <td>" & Encode_html(team2_name) & "</td>" & vbNewLine
 						body += "      <td>" & vbNewLine
 						body += "        <input type=""text"" name=""result2"" value=""" & team2_score.ToString & """>" & vbNewLine
 						body += "      </td>" & vbNewLine
@@ -378,18 +381,19 @@ Partial Public Class Construction
 							dispute_data = Data_Base.Get_Disputed_Results(ServerID)
 							Dim index, team1, team2, team1_score, team2_score As Integer
 							Dim team1_name, team2_name As String
-							index = 0
+							index = -1
 							team1 = 0
 							team2 = 0
 							team1_score = 0
 							team2_score = 0
 							' This is the same lookup as the display branch, so it resolves to the
-							' same row for the same roundid.
+							' same row for the same roundid, and settles nothing when there is none.
 							For row As Integer = 0 To dispute_data.Tables(0).Rows.Count - 1
 								If dispute_data.Tables(0).Rows(row).Item("RoundID").ToString = roundid Then
 									index = row
 								End If
 							Next
+							If index = -1 Then Return Replace(Create_Standard_Page(data), Replace_String, "<h1>Disputed results</h1><p>" & vbNewLine & "<p>There is no such dispute to resolve.</p>" & vbNewLine)
 							team1 = dispute_data.Tables(0).Rows(index).Item("RoundChallenger")
 							team2 = dispute_data.Tables(0).Rows(index).Item("RoundDefender")
 							team1_score = CType(result1, Integer)
@@ -406,7 +410,7 @@ Partial Public Class Construction
 							' The message id looked up here is not used below.
 							messageid = Data_Base.Get_Latest_MessageID(ServerID, 205, team1, team2)
 
-							outmessage = Translate_Message(208, team2, team1, False) & " " & team1_name & " " & result1.ToString & ", " & team2_name & " " & result2.ToString
+							outmessage = Translate_Message(208, team2, team1, False) & " " & Encode_html(team1_name) & " " & result1.ToString & ", " & Encode_html(team2_name) & " " & result2.ToString
 							inmessage = Translate_Message_Response(False, 208, team2, team1, False)
 							' Both teams get the same message, one copy in each direction. The
 							' deadline is Response_required_time minutes from now, so a value of
@@ -443,7 +447,7 @@ Partial Public Class Construction
 							body += "<p>The dispute has been resolved. RoundID #" & Encode_html(roundid) & "</p>" & vbNewLine
 							body += "<table width=""100"" border=""0"">" & vbNewLine
 							body += "    <tr> " & vbNewLine
-							body += "      <td>" & team1_name & "</td>" & vbNewLine
+							body += "      <td>" & Encode_html(team1_name) & "</td>" & vbNewLine
 							body += "      <td>" & result1.ToString & "</td>" & vbNewLine
 							body += "    </tr>" & vbNewLine
 							body += "    <tr> " & vbNewLine
@@ -451,11 +455,11 @@ Partial Public Class Construction
 							body += "      <td>&nbsp;</td>" & vbNewLine
 							body += "    </tr>" & vbNewLine
 							body += "    <tr> " & vbNewLine
-							body += "      <td>" & team2_name & "</td>" & vbNewLine
+							body += "      <td>" & Encode_html(team2_name) & "</td>" & vbNewLine
 							body += "      <td>" & result2.ToString & "</td>" & vbNewLine
 							body += "    </tr>" & vbNewLine
 							body += "  </table>"
-						Catch
+						Catch When Not IsNumeric(result1) Or Not IsNumeric(result2)
 							'the result is not a number
 							body = "<h1>Disputed results</h1><p>" & vbNewLine
 							body += "The result must be a number.  Go back and enter a number."
@@ -535,13 +539,14 @@ Partial Public Class Construction
 					old_theme = Theme_directory
 					' The new directory is set before Pre_cache_server so the cache reads the new
 					' theme's files. If anything in the Try throws, the Catch puts back the old
-					' directory and rebuilds all four file locations from it.
+					' directory and rebuilds all five file locations from it.
 					Theme_directory = new_theme
 					Try
 						Style_Sheet_Location = Theme_directory & "\default.css"
 						Rules_Location = Theme_directory & "\rules.htm"
 						Information_Location = Theme_directory & "\information.htm"
 						Page_Header_Location = Theme_directory & "\page_header.htm"
+						Messages_Location = Theme_directory & "\messages.app.htm"
 						Pre_cache_server()
 						body += "Theme has been changed.<p>" & vbNewLine
 						' The stored theme is changed only after Pre_cache_server has returned
@@ -554,6 +559,7 @@ Partial Public Class Construction
 						Rules_Location = Theme_directory & "\rules.htm"
 						Information_Location = Theme_directory & "\information.htm"
 						Page_Header_Location = Theme_directory & "\page_header.htm"
+						Messages_Location = Theme_directory & "\messages.app.htm"
 					End Try
 				End If
 			End If

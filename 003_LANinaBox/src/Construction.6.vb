@@ -32,12 +32,13 @@ Partial Public Class Construction
             AdminPassword = Get_Post_Var("adminpassword1", data.Post_var)
             AdminPassword_change = Get_Post_Var("adminpassword_change", data.Post_var)
 
-            If Challenge_Time_required_change.Equals("true") And (Not Challenge_Time_required.Equals("")) Then
+            ' A time that is not a number is not saved, and the form shows the one kept.
+            If Challenge_Time_required_change.Equals("true") And IsNumeric(Challenge_Time_required) Then
                 Data_Base.Set_Server_TTR(ServerID, CInt(Challenge_Time_required))
                 Response_required_time = CInt(Challenge_Time_required)
             End If
 
-            If Play_Time_required_change.Equals("true") And (Not Play_Time_required.Equals("")) Then
+            If Play_Time_required_change.Equals("true") And IsNumeric(Play_Time_required) Then
                 Data_Base.Set_Server_TTP(ServerID, CInt(Play_Time_required))
                 Play_required_time = CInt(Play_Time_required)
             End If
@@ -150,8 +151,8 @@ Partial Public Class Construction
         Page = "HTTP/1.1 200 OK" & vbCrLf
         Page &= "Server: LAN-in-a-Box" & vbCrLf
         Page &= "Content-Type: text/xml; charset=utf-8" & vbCrLf
-        Page &= "Date: " & Format(Now, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf
-        Page &= "Expires: " & Format(Now, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf
+        Page &= "Date: " & Format(Now.ToUniversalTime, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf
+        Page &= "Expires: " & Format(Now.ToUniversalTime, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf
         Page &= vbCrLf
         Page &= "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf
         Page &= Server_List.GetXml

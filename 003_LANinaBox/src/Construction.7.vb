@@ -189,7 +189,7 @@ Partial Public Class Construction
 		playerid = Data_Base.Get_Player_ID(ServerID, login, password)
 
 		If Data_Base.Check_Login(ServerID, login, password) Then
-			Check_login = Standard_Page_HTML_Header & Create_cookie("login", "name=" & login & "&passwd=" & password & "&playerid=" & playerid.ToString & "&", "") & _
+			Check_login = Standard_Page_HTML_Header & Create_cookie("login", New_Session(login, password, playerid.ToString), "") & _
 			"<html>" & vbCrLf & _
 			"<head>" & vbCrLf & _
 			"<title>" & Site_Name & "</title>" & vbCrLf
@@ -204,6 +204,13 @@ Partial Public Class Construction
 		Else
 			Check_login = Replace(Create_Standard_Page(data, "login", "false"), Replace_String, "<p><error>Login Failed.</error><p>")
 		End If
+	End Function
+
+	' Keeps a login here and gives the random session that its cookie carries instead.
+	Private Function New_Session(ByVal login As String, ByVal password As String, ByVal playerid As String) As String
+		Dim session As String = Guid.NewGuid().ToString("N")
+		Sessions(session) = "name=" & login & "&passwd=" & password & "&playerid=" & playerid & "&"
+		Return session
 	End Function
 
 	Private Function Login_valid(ByVal login_cookie As Cookie) As String
@@ -240,7 +247,7 @@ Partial Public Class Construction
 				If teamname.Equals("") Then
 					Login_form += "<br>You are not currently in a team.  Would you like to <a href=""/join_team"">join</a> or <a href=""/new_team"">create</a> a team?"
 				Else
-					Login_form += "<br>Currently playing with <b>" & teamname & "</b>" & vbCrLf
+					Login_form += "<br>Currently playing with <b>" & Html_Encode(teamname) & "</b>" & vbCrLf
 				End If
 
 			End If
@@ -353,22 +360,34 @@ Partial Public Class Construction
 			Return raw_cookie
 		End If
 
+		raw_cookie.name = ""
+		raw_cookie.value = ""
 		Do Until incoming.Substring(string_pos, 1).Equals(Chr(13))
+			' Each cookie is read on its own, without the "; " before it.
+			name = ""
+			value = ""
 			Do Until incoming.Substring(string_pos, 1).Equals("=")
-				name += incoming.Substring(string_pos, 1)
+				If Not incoming.Substring(string_pos, 1).Equals(";") And Not incoming.Substring(string_pos, 1).Equals(" ") Then name += incoming.Substring(string_pos, 1)
 				string_pos += 1
 			Loop
-			raw_cookie.name = name
 			string_pos += 1
 			Do Until (incoming.Substring(string_pos, 1).Equals(";") Or incoming.Substring(string_pos, 1).Equals(Chr(13)))
 				value += incoming.Substring(string_pos, 1)
 				string_pos += 1
 			Loop
 
-			deCrypt.SeedPhrase = ""
-			deCrypt.EncryptedText = value
-			deCrypt.DecryptASCII()
-			raw_cookie.value = deCrypt.PlainText
+			' The login cookie carries a session; its login is the value. A cookie that this run of
+			' the program did not make does not decrypt or names no session, so it logs no one in.
+			If name.Equals("login") Then
+				raw_cookie.name = name
+				Try
+					deCrypt.SeedPhrase = ""
+					deCrypt.EncryptedText = value
+					deCrypt.DecryptASCII()
+					If Sessions.ContainsKey(deCrypt.PlainText) Then raw_cookie.value = Sessions(deCrypt.PlainText)
+				Catch
+				End Try
+			End If
 
 		Loop
 
@@ -378,7 +397,7 @@ Partial Public Class Construction
 	Private Function ReadFile(ByVal selection As String) As Byte()
 		Dim fs As New System.IO.FileStream(selection, IO.FileMode.Open) ' Open the file as a sequence of bytes
 		Dim sr As New IO.BinaryReader(fs)
-		Dim sFileContents() As Byte ' will contain the file contents
+		Dim sFileContents() As Byte = New Byte() {} ' will contain the file contents, none for an empty file
 		Try
 			sr.BaseStream.Seek(0, IO.SeekOrigin.Begin) ' start at beginning
 			Do Until sr.BaseStream.Position >= sr.BaseStream.Length
@@ -415,6 +434,7 @@ Partial Public Class Construction
 		Dim objReader As System.IO.StreamReader
 		objReader = System.IO.File.OpenText(Location)
 		TextLine = TextLine & objReader.ReadToEnd() & vbCrLf
+		objReader.Close()
 		Return TextLine
 	End Function
 
@@ -422,8 +442,8 @@ Partial Public Class Construction
 		Create_header = "HTTP/1.0 200 Document follows" & vbCrLf & _
 		 "Server: LAN-in-a-Box" & vbCrLf & _
 		 "Content-type: text/html" & vbCrLf & _
-		 "Date: " & Format(Now, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf & _
-		 "Expires: " & Format(Now, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf & _
+		 "Date: " & Format(Now.ToUniversalTime, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf & _
+		 "Expires: " & Format(Now.ToUniversalTime, "ddd, dd MMM yyyy HH:mm:ss") & " GMT" & vbCrLf & _
 		 "Connection: close" & vbCrLf
 	End Function
 
@@ -432,7 +452,7 @@ Partial Public Class Construction
 		enCrypt.PlainText = value
 		enCrypt.EncryptASCII()
 		value = enCrypt.EncryptedText
-		Create_cookie = "Set-Cookie: " & name & "=" & value & "; path=/; expires " & expires & vbCrLf & vbCrLf
+		Create_cookie = "Set-Cookie: " & name & "=" & value & "; path=/; expires=" & expires & vbCrLf & vbCrLf
 	End Function
 
 

@@ -15,16 +15,12 @@ Partial Public Class Construction
     Private Theme_directory As String = "default.theme"
     ''' <summary>
     ''' These initializers run in declaration order, so Theme_directory must stay declared above
-    ''' them. They are evaluated once, and assigning Theme_directory later does not change them.
+    ''' them. They are evaluated once, so a new Theme_directory must rebuild them too.
     ''' </summary>
     Private Style_Sheet_Location As String = Theme_directory & "\default.css"
     Private Rules_Location As String = Theme_directory & "\rules.htm"
     Private Information_Location As String = Theme_directory & "\information.htm"
     Private Page_Header_Location As String = Theme_directory & "\page_header.htm"
-    ''' <summary>
-    ''' Refresh_Server_Theme rebuilds the four paths above but not this one, so messages keep
-    ''' loading from the directory set at construction.
-    ''' </summary>
     Private Messages_Location As String = Theme_directory & "\messages.app.htm"
 
     Private Core_directory As String = "core"
@@ -64,6 +60,10 @@ Partial Public Class Construction
     Private Data_Base As New Dbase
     Private enCrypt As New clsEncryption.Crypto
     Private deCrypt As New clsEncryption.Crypto
+    ' The cookie's pass phrase is made anew each time the program starts, and no one else holds it.
+    Private Shared Cookie_Pass_Phrase As String = Guid.NewGuid().ToString()
+    ' Logins by the random session that their cookie carries, for every competition.
+    Private Shared Sessions As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
 
     ''' <summary>
     ''' Welcome reads this when building the competition list, so it must be assigned before
@@ -138,6 +138,7 @@ Partial Public Class Construction
             Rules_Location = Theme_directory & "\rules.htm"
             Information_Location = Theme_directory & "\information.htm"
             Page_Header_Location = Theme_directory & "\page_header.htm"
+            Messages_Location = Theme_directory & "\messages.app.htm"
             Pre_cache_server()
         Catch
             Theme_directory = Original_theme_directory
@@ -146,6 +147,7 @@ Partial Public Class Construction
             Rules_Location = Theme_directory & "\rules.htm"
             Information_Location = Theme_directory & "\information.htm"
             Page_Header_Location = Theme_directory & "\page_header.htm"
+            Messages_Location = Theme_directory & "\messages.app.htm"
             Pre_cache_server()
         End Try
 
@@ -164,7 +166,7 @@ Partial Public Class Construction
         Response_required_time = CInt(Data_Base.Get_Server_TTR(ServerID))
         Play_required_time = CInt(Data_Base.Get_Server_TTP(ServerID))
 
-        enCrypt.PassPhrase = "This is a passphrase"
+        enCrypt.PassPhrase = Cookie_Pass_Phrase
         ' Both objects carry the same passphrase, so a change to one must be made to the other.
         deCrypt.PassPhrase = enCrypt.PassPhrase
 

@@ -924,6 +924,7 @@ Public Class Dbase
             .SQL &= "WHERE (ServerID=" & ServerID.ToString & ");"
             .ExecSQL()
         End With
+        Return True
 
     End Function
 
@@ -941,7 +942,8 @@ Public Class Dbase
         Try
             Return myDb.Data.dDataSet.Tables(0).Rows(0)("ServerPassword")
         Catch
-            Return ""
+            ' No server, or no password: no admin password matches Nothing, not even "".
+            Return Nothing
         End Try
 
     End Function

@@ -42,7 +42,8 @@ Public Class Web_server
 			l_HTTPListener.Stop()
 		End If
 		If Not l_ClientDataSocket Is Nothing Then
-			l_ClientDataSocket.Shutdown(SocketShutdown.Both)
+			' Only a connected socket can be shut down; any socket is closed.
+			If l_ClientDataSocket.Connected Then l_ClientDataSocket.Shutdown(SocketShutdown.Both)
 			l_ClientDataSocket.Close()
 		End If
 	End Sub
@@ -57,6 +58,7 @@ Public Class Web_server
 			l_HTTPListener.Start()
 		Catch
 			MsgBox("Unable to start the server." & vbCr & vbLf & "Is another application is already using port " & l_iDataPort.ToString & "?", MsgBoxStyle.Critical)
+			Exit Sub
 		End Try
 
 		While (1)
@@ -75,6 +77,8 @@ Public Class Web_server
 				End While
 
 				l_ClientDataSocket = l_HTTPListener.AcceptSocket
+				' A client that sends nothing holds the server for the timeout at most.
+				l_ClientDataSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, m_iRecvTimeout)
 				Dim Received_bytes As Integer = l_ClientDataSocket.Receive(Receive, 4096, SocketFlags.None)
 
 				ReceivedString = System.Text.Encoding.ASCII.GetString(Receive, 0, Received_bytes)
@@ -99,7 +103,12 @@ Public Class Web_server
 
 				l_ClientDataSocket.Close()
 				l_ClientDataSocket = Nothing
+			Catch ex As InvalidOperationException
+				' ShutDown stopped the listener, so there is nothing more to serve.
+				Exit Sub
 			Catch ex As Exception
+				' A client that timed out or went away still has its socket closed.
+				If Not l_ClientDataSocket Is Nothing Then l_ClientDataSocket.Close()
 			End Try
 		End While
 	End Sub

@@ -43,10 +43,10 @@ Public Class Competition
         Call New Dbase().Set_Team_RankingScore(1, 1, 10)
     End Sub
 
-    ' Blue challenges Red; then Red answers with /accept_challenge or /decline_challenge.
-    Public Function Challenge(ByVal Answer As String) As String
-        Ask("/challenge_team", "timedate=01%3A00+PM+1+Jan+2027&challengeserver=10.0.0.9&clientpassword=&bookingnotes=dm4&teamid=1", Bob)
-        Return Ask(Answer, "roundchallenger=2&rounddefender=1", Alice)
+    ' Blue challenges Red; then Red (or Player) answers with /accept_challenge or /decline_challenge.
+    Public Function Challenge(ByVal Answer As String, Optional ByVal Player As String = Nothing) As String
+        Ask("/challenge_team", "timedate=01%3A00+PM+1+Jan+2027&challengeserver=10.0.0.9&clientpassword=&bookingnotes=dm4+%26+ctf&teamid=1", Bob)
+        Return Ask(Answer, "roundchallenger=2&rounddefender=1", If(Player, Alice))
     End Function
 
     ' Blue's result of an accepted challenge: Blue 10, Red 3.
@@ -85,7 +85,10 @@ Public Class PagesTests
         Dim Site As New Competition
         Assert.Contains("You must enter a name.", Site.Ask("/join", "name=&passwd1=a&passwd2=a&icq=&url="))
         Assert.Contains("You must enter your password twice.", Site.Ask("/join", "name=ann&passwd1=a&passwd2=b&icq=&url="))
-        Assert.Contains("Success!", Site.Ask("/join", "name=ann&passwd1=a&passwd2=a&icq=&url="))
+        ' Joining logs the new player in, and each login is a session of its own.
+        Dim Joined As String = Regex.Match(Site.Ask("/join", "name=ann&passwd1=a&passwd2=a&icq=&url="), "Set-Cookie: (login=[^;]*);").Groups(1).Value
+        Assert.Contains("Logged in as <b>ann</b>", Site.Ask("/home", Nothing, Joined))
+        Assert.NotEqual(Site.Login("ann", "a"), Site.Login("ann", "a"))
         Assert.Contains("already taken", Site.Ask("/join", "name=ann&passwd1=a&passwd2=a&icq=&url="))
         Dim Failed As String = Site.Ask("/check_login", "name=ann&passwd=b")
         Assert.Matches("^HTTP/1.0 200 Document follows\r\n([^\r\n]+\r\n)*Set-Cookie: login=", Failed)
@@ -107,9 +110,18 @@ Public Class PagesTests
         Assert.Contains("The team name is already taken.", Site.Ask("/new_team", "name=Red&tag=G&description=&url=&passwd1=g&passwd2=g", Carol))
         Assert.Contains("<option value=""2"">Blue</option>", Site.Ask("/join_team", Nothing, Carol))
         Assert.Contains("You entered an incorrect password.", Site.Ask("/join_team", "teamid=1&passwd1=u", Carol))
-        Assert.Contains("You have joined a team.", Site.Ask("/join_team", "teamid=1&passwd1=t", Carol))
+        Assert.Contains("You have joined a team.", Site.Ask("/join_team", "teamid=1&passwd1=t&player_id=2", Carol))
         Assert.Matches("<td>alice</td>[\s\S]*<td>carol</td>", Site.Ask("/my_team", Nothing, Carol))
         Assert.Matches("<h1>Team - Blue</h1>[\s\S]*<td>bob</td>", Site.Ask("/public_team", "teamid=2"))
+        Assert.Contains("There is no such team.", Site.Ask("/public_team", "teamid=9"))
+
+        ' No team is made or joined without a login, and a posted player id is not the player.
+        Assert.Contains("You must first join to create a team.", Site.Ask("/new_team", "name=Green&tag=G&description=&url=&passwd1=g&passwd2=g&player_id=5"))
+        Assert.Contains("You must first join as a player to join a team.", Site.Ask("/join_team", "teamid=1&passwd1=t&player_id=5"))
+        Dim Erin As String = Site.Player("erin")
+        Assert.Contains("name=""name"" value=""R&amp;D""", Site.Ask("/new_team", "name=R%26D&tag=&description=&url=&passwd1=g&passwd2=g", Erin))
+        Assert.Contains("You have created a new team.", Site.Ask("/new_team", "name=R%26D&tag=E&description=&url=&passwd1=g&passwd2=g&player_id=1", Erin))
+        Assert.Contains("Currently playing with <b>R&amp;D</b>", Site.Ask("/my_team", Nothing, Erin))
         Assert.Contains("View <a href=""my_team"">my team</a>", Site.Ask("/player_home", Nothing, Carol))
     End Sub
 
@@ -118,11 +130,16 @@ Public Class PagesTests
         Dim Site As New Competition
         Site.Two_Teams()
         Assert.Contains("You must specify the time and date of the challenge.", Site.Ask("/challenge_team", "teamid=1", Site.Bob))
+        Assert.Contains("You must login to issue a challenge.", Site.Ask("/challenge_team", "timedate=01%3A00+PM+1+Jan+2027&challengeserver=10.0.0.9&teamid=1"))
+        ' Only the challenged team answers, and a challenge is declined and paid for once.
+        Assert.Contains("You must have a challenge to decline it.", Site.Challenge("/decline_challenge", Site.Bob))
+        Assert.Contains("You must have a challenge to accept it.", Site.Ask("/accept_challenge", "roundchallenger=2&rounddefender=1", Site.Bob))
         Assert.Contains("You have rejected the challenge.", Site.Challenge("/decline_challenge"))
+        Assert.Contains("There is no challenge to decline.", Site.Ask("/decline_challenge", "roundchallenger=2&rounddefender=1", Site.Alice))
         Assert.Equal("<td>Ranking</td> <td>Team</td> <td>Score</td> <td>Status</td> <td>1</td> <td>5</td> <td>Free</td> <td>2</td> <td>0</td> <td>Free</td>", Site.Ladder())
         Assert.Contains("You have accepted the challenge.", Site.Challenge("/accept_challenge"))
         Assert.Contains("<b>Blue</b> vs. <b>Red</b>", Site.Ask("/matches"))
-        Assert.Contains("<tr><td>Game Server</td><td>10.0.0.9</td></tr>", Site.Ask("/current_challenge", Nothing, Site.Alice))
+        Assert.Contains("<tr><td>Game Server</td><td>10.0.0.9</td></tr><tr><td>Client Password</td><td></td></tr><tr><td>Admin Password</td><td></td></tr><tr><td>Notes (map, server settings, etc)</td><td>dm4 &amp; ctf</td></tr>", Site.Ask("/current_challenge", Nothing, Site.Alice))
         Assert.Contains("The challenge has already been accepted.", Site.Ask("/accept_challenge", "roundchallenger=2&rounddefender=1", Site.Alice))
     End Sub
 
@@ -133,7 +150,13 @@ Public Class PagesTests
         Site.Challenge("/accept_challenge")
         Assert.Contains("name=""roundchallengerscore"" value=""0""", Site.Ask("/enter_result", "roundchallenger=2&rounddefender=1", Site.Bob))
         Assert.Contains("The result must be a number.", Site.Ask("/enter_result", "roundchallenger=2&rounddefender=1&roundchallengerscore=ten&rounddefenderscore=3", Site.Bob))
+        ' Only the two teams enter, accept or dispute a result, and only when logged in.
+        Dim Carol As String = Site.Player("carol")
+        Assert.Contains("You can only enter a result in response to a challenge.", Site.Ask("/enter_result", "roundchallenger=2&rounddefender=1&roundchallengerscore=0&rounddefenderscore=9", Carol))
         Assert.Contains("Result has been entered.", Site.Enter_Result())
+        Assert.Contains("You can only accept a result in response to a challenge.", Site.Ask("/accept_result", "roundchallenger=2&rounddefender=1"))
+        Assert.Contains("You can only accept a result in response to a challenge.", Site.Ask("/accept_result", "roundchallenger=2&rounddefender=1", Carol))
+        Assert.Contains("You can only dispute a result in response to a challenge.", Site.Ask("/decline_result", "roundchallenger=2&rounddefender=1"))
         Assert.Contains("Result accepted.", Site.Ask("/accept_result", "roundchallenger=2&rounddefender=1", Site.Alice))
         Assert.Contains("<td>10</td> <td>Free</td> <td>2</td> <td>10</td> <td>Free</td>", Site.Ladder())
 
@@ -182,6 +205,7 @@ Public Class PagesTests
         Assert.Contains("name=""result1"" value=""10""", Site.Ask("/resolve_disputes", "roundid=1", Site.Admin))
         Assert.Contains("The result must be a number.", Site.Ask("/resolve_disputes", "resolved=1&result1=x&result2=6&roundid=1", Site.Admin))
         Assert.Contains("The dispute has been resolved.", Site.Ask("/resolve_disputes", "resolved=1&result1=2&result2=6&roundid=1", Site.Admin))
+        Assert.Contains("There is no such dispute to resolve.", Site.Ask("/resolve_disputes", "resolved=1&result1=2&result2=6&roundid=1", Site.Admin))
         Assert.Contains("<td>1</td> <td>20</td> <td>Free</td> <td>2</td> <td>0</td> <td>Free</td>", Site.Ladder())
         Assert.Contains("There are currently no disputed results.", Site.Ask("/disputed_results", Nothing, Site.Admin))
     End Sub

@@ -25,6 +25,7 @@ Public Class StartTests
         Next
 
         Start.Main({"delete", "1"})
+        Assert.False(Data_Base.Check_Login(1, "admin", ""))
 
         For Server As Integer = 1 To 2
             Dim Kept As Integer = If(Server = 2, 1, 0)
@@ -58,14 +59,39 @@ Public Class StartTests
         Assert.StartsWith("HTTP/1.0 200 Document follows", Welcome)
         Assert.Matches(":" & Ports(0) & "/home"">Ladder1</a>", Welcome)
         Assert.Matches(":" & Ports(1) & "/home"">Ladder2</a>", Welcome)
-        Dim Profile As String = Ask(Ports(0), "POST /edit_profile HTTP/1.0" & vbCrLf & vbCrLf & "name=zed&passwd1=a&passwd2=b&icq=&url=zed.example")
-        Assert.Contains("name=""url"" value=""zed.example"">", Profile, StringComparison.Ordinal)
+        ' A client that connects and sends nothing does not keep the others waiting.
+        Using Silent As New Net.Sockets.TcpClient("127.0.0.1", Ports(0))
+            Dim Profile As String = Ask(Ports(0), "POST /edit_profile HTTP/1.0" & vbCrLf & vbCrLf & "name=zed&passwd1=a&passwd2=b&icq=&url=zed.example")
+            Assert.Contains("name=""url"" value=""zed.example"">", Profile, StringComparison.Ordinal)
+        End Using
+    End Sub
+
+    ' ShutDown ends the serving thread, and a server that never served shuts down too.
+    <Fact>
+    Public Sub ShutDownEndsTheServer()
+        Use_New_Database()
+        Start.Main({"add", "1", "Quake", "8000", "2"})
+        Dim Server_List As DataSet = Start.Get_Server_List()
+        Dim Pages As Construction = Start.Create_Pages(Server_List, Server_List.Tables("Servers").Rows(0))
+        Dim Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Free.Start()
+        Dim Port As Integer = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
+        Free.Stop()
+        Dim Web As New Web_server(Pages, Port)
+        Dim Serving As New Threading.Thread(AddressOf Web.StartServer)
+        Serving.IsBackground = True
+        Serving.Start()
+        Assert.Contains("About LAN-in-a-Box", Ask(Port, "GET /about HTTP/1.0" & vbCrLf & vbCrLf))
+        Web.ShutDown()
+        Assert.True(Serving.Join(5000))
+        Call New Web_server(Pages, Port).ShutDown()
     End Sub
 
     Private Function Ask(ByVal Port As Integer, ByVal Request As String) As String
         For Attempt As Integer = 1 To 50
             Try
                 Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
+                    Client.ReceiveTimeout = 10000
                     Dim Bytes() As Byte = Text.Encoding.ASCII.GetBytes(Request)
                     Client.GetStream().Write(Bytes, 0, Bytes.Length)
                     Return New IO.StreamReader(Client.GetStream()).ReadToEnd()
