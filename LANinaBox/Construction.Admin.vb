@@ -1,5 +1,5 @@
 Imports DBClass
-Imports Encryption
+Imports clsEncryption
 
 Partial Public Class Construction
 
