@@ -42,16 +42,16 @@ Public Enum CodedMessage
 End Enum
 
 Public Enum message_ids
-    I_will_pick_up_the_phone = Clsglobals.Message_Type.Result_sent
-    Thank_you = Clsglobals.Message_Type.Result_accepted
-    Sorry = Clsglobals.Message_Type.Result_disputed
-    Hi = Clsglobals.Message_Type.Team_created
-    Ready_to_have_fun_team_captian = Clsglobals.Message_Type.Team_captain
-    Player_wishes_to_join_the_team = Clsglobals.Message_Type.Team_add
+    Result_sent = Clsglobals.Message_Type.Result_sent
+    Result_accepted = Clsglobals.Message_Type.Result_accepted
+    Result_disputed = Clsglobals.Message_Type.Result_disputed
+    Team_created = Clsglobals.Message_Type.Team_created
+    Team_captain = Clsglobals.Message_Type.Team_captain
+    Team_add = Clsglobals.Message_Type.Team_add
 End Enum
 
 Public Enum message_responses
     No_Response_Needed = 0
-    Yeah = 1
-    No = 2
+    Accept = 1
+    Decline = 2
 End Enum

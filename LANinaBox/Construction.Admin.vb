@@ -408,15 +408,15 @@ Partial Public Class Construction
 							Dim messageid As String
 							Dim outmessage, inmessage As String
 							' The message id looked up here is not used below.
-							messageid = Data_Base.Get_Latest_MessageID(ServerID, 205, team1, team2)
+							messageid = Data_Base.Get_Latest_MessageID(ServerID, Clsglobals.Message_Type.Result_sent, team1, team2)
 
-							outmessage = Translate_Message(208, team2, team1, False) & " " & Encode_html(team1_name) & " " & result1.ToString & ", " & Encode_html(team2_name) & " " & result2.ToString
-							inmessage = Translate_Message_Response(False, 208, team2, team1, False)
+							outmessage = Translate_Message(Clsglobals.Message_Type.Result_dispute_resolved, team2, team1, 0) & " " & Encode_html(team1_name) & " " & result1.ToString & ", " & Encode_html(team2_name) & " " & result2.ToString
+							inmessage = Translate_Message_Response(message_responses.No_Response_Needed, Clsglobals.Message_Type.Result_dispute_resolved, team2, team1, 0)
 							' Both teams get the same message, one copy in each direction. The
 							' deadline is Response_required_time minutes from now, so a value of
 							' 30 gives a deadline half an hour later.
-							Data_Base.Send_Message(ServerID, outmessage, team1, team2, False, 208, Now.AddMinutes(Response_required_time).ToString, 208, inmessage)
-							Data_Base.Send_Message(ServerID, outmessage, team2, team1, False, 208, Now.AddMinutes(Response_required_time).ToString, 208, inmessage)
+							Data_Base.Send_Message(ServerID, outmessage, team1, team2, 0, Clsglobals.Message_Type.Result_dispute_resolved, Now.AddMinutes(Response_required_time).ToString, Clsglobals.Message_Type.Result_dispute_resolved, inmessage)
+							Data_Base.Send_Message(ServerID, outmessage, team2, team1, 0, Clsglobals.Message_Type.Result_dispute_resolved, Now.AddMinutes(Response_required_time).ToString, Clsglobals.Message_Type.Result_dispute_resolved, inmessage)
 
 							'give the players the points
 							If team1_score > team2_score Then

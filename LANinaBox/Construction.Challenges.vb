@@ -181,9 +181,9 @@ Partial Public Class Construction
                                 Data_Base.Challenge(ServerID, CInt(TeamID), CInt(defenderid), server, datetime, password, "", comment)
 
                                 'Send message in response to challenge to the defender and the challenger
-                                Data_Base.Send_Message(ServerID, Translate_Message(CodedMessage.challenged, CInt(defenderid), CInt(TeamID), 0), CInt(defenderid), CInt(TeamID), 0, CodedMessage.challenged, Now.AddMinutes(Response_required_time).ToString, CodedMessage.challenged, Translate_Message_Response(0, CodedMessage.challenged, CInt(defenderid), CInt(TeamID), 0))
+                                Data_Base.Send_Message(ServerID, Translate_Message(CodedMessage.challenged, CInt(defenderid), CInt(TeamID), 0), CInt(defenderid), CInt(TeamID), 0, CodedMessage.challenged, Now.AddMinutes(Response_required_time).ToString, CodedMessage.challenged, Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.challenged, CInt(defenderid), CInt(TeamID), 0))
 
-                                Data_Base.Send_Message(ServerID, Translate_Message(CodedMessage.challenge_issued, CInt(TeamID), CInt(defenderid), 0), CInt(TeamID), CInt(defenderid), 0, CodedMessage.challenge_issued, Now.AddMinutes(Response_required_time).ToString, CodedMessage.challenge_issued, Translate_Message_Response(0, CodedMessage.challenge_issued, CInt(defenderid), CInt(TeamID), 0))
+                                Data_Base.Send_Message(ServerID, Translate_Message(CodedMessage.challenge_issued, CInt(TeamID), CInt(defenderid), 0), CInt(TeamID), CInt(defenderid), 0, CodedMessage.challenge_issued, Now.AddMinutes(Response_required_time).ToString, CodedMessage.challenge_issued, Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.challenge_issued, CInt(defenderid), CInt(TeamID), 0))
 
                                 Challenge_Team = "<h1>Challenge</h1>" & vbCrLf
                                 Challenge_Team = Challenge_Team & "Challenge issued."
@@ -272,7 +272,7 @@ Partial Public Class Construction
                             Dim latest_messageID As String = Data_Base.Get_Latest_MessageID(ServerID, CodedMessage.challenged, CInt(roundchallenger), CInt(rounddefender))
 
                             'Send message_response to the defender & the challenger
-                            Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(1, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_accepted, Translate_Message(CodedMessage.challenge_accepted, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(0, CodedMessage.challenge_accepted, CInt(rounddefender), CInt(roundchallenger), 0), roundtime.AddMinutes(Play_required_time + Response_required_time).ToString)
+                            Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(message_responses.Accept, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_accepted, Translate_Message(CodedMessage.challenge_accepted, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.challenge_accepted, CInt(rounddefender), CInt(roundchallenger), 0), roundtime.AddMinutes(Play_required_time + Response_required_time).ToString)
 
                             Accept_Challenge = "<h1>Challenge accepted</h1><p>" & vbCrLf
                             Accept_Challenge = Accept_Challenge & "You have accepted the challenge."
@@ -328,7 +328,7 @@ Partial Public Class Construction
                     Dim latest_messageID As String = Data_Base.Get_Latest_MessageID(ServerID, CodedMessage.challenged, CInt(roundchallenger), CInt(rounddefender))
 
                     'Send message_response to the defender
-                    Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(2, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_declined, Translate_Message(CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(0, CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Now().AddMinutes(Response_required_time).ToString)
+                    Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.challenged, Translate_Message_Response(message_responses.Decline, CodedMessage.challenged, CInt(rounddefender), CInt(roundchallenger), 0), CInt(roundchallenger), CInt(rounddefender), CodedMessage.challenge_declined, Translate_Message(CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.challenge_declined, CInt(rounddefender), CInt(roundchallenger), 0), Now().AddMinutes(Response_required_time).ToString)
 
                     'Reset both teams to free
                     Data_Base.Change_Team_Status(CInt(roundchallenger), "Free")
@@ -435,12 +435,12 @@ Partial Public Class Construction
                             Dim challenger As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, roundchallenger)
                             Dim defender As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, rounddefender)
 
-                            Dim Response_Message As String = Translate_Message_Response(1, CodedMessage.challenge_accepted, CInt(roundchallenger), CInt(rounddefender), 0)
+                            Dim Response_Message As String = Translate_Message_Response(message_responses.Accept, CodedMessage.challenge_accepted, CInt(roundchallenger), CInt(rounddefender), 0)
 
 
                             Dim Result_Message As String = Translate_Message(CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0)
 
-                            Dim Result As String = Translate_Message_Response(0, CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0) & _
+                            Dim Result As String = Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0) & _
                                                       "<br>" & Html_Encode(challenger) & " " & Roundresult_win.ToString & _
                                                       ", " & Html_Encode(defender) & " " & Roundresult_lost.ToString
 

@@ -120,7 +120,7 @@ Partial Public Class Construction
 		Select Case MessageType
 			Case Clsglobals.Message_Type.Challenge_made
 				Select Case MessageResponse
-					Case 0
+					Case message_responses.No_Response_Needed
 						Displayed_text = "<form name=""accept"" method=""post"" action=""accept_challenge"">"
 						Displayed_text += "  <input type=""hidden"" name=""roundchallenger"" value=""" & MessageTeamReceive.ToString & """>"
 						Displayed_text += "  <input type=""hidden"" name=""rounddefender"" value=""" & MessageTeamSend.ToString & """ > "
@@ -134,14 +134,14 @@ Partial Public Class Construction
 						Displayed_text += "<a href=""javascript:document.decline.submit()"">Decline</a>"
 						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy").ToString & "."
 						Return Displayed_text
-					Case 1
+					Case message_responses.Accept
 						Return "You accepted the challenge."
-					Case 2
+					Case message_responses.Decline
 						Return "You rejected the challenge."
 				End Select
 			Case Clsglobals.Message_Type.Challenge_accepted
 				Select Case MessageResponse
-					Case 0
+					Case message_responses.No_Response_Needed
 						Displayed_text += "<form name=""result"" method=""post"" action=""enter_result"">"
 						Displayed_text += "  <input type=""hidden"" name=""roundchallenger"" value=""" & MessageTeamReceive.ToString & """>"
 						Displayed_text += "  <input type=""hidden"" name=""rounddefender"" value=""" & MessageTeamSend.ToString & """ > "
@@ -150,12 +150,12 @@ Partial Public Class Construction
 						Displayed_text += "<a href=""javascript:document.result.submit()"">Enter result.</a>"
 						Displayed_text += "<p>You must enter a result by " & Format(Now.AddMinutes(Play_required_time), "hh:mm tt d MMM yyyy").ToString & "."
 						Return Displayed_text
-					Case 1
+					Case message_responses.Accept
 						Return "You entered a result."
 				End Select
 			Case Clsglobals.Message_Type.Result_sent
 				Select Case MessageResponse
-					Case 0
+					Case message_responses.No_Response_Needed
 						Displayed_text = "<form name=""accept"" method=""post"" action=""accept_result"">"
 						Displayed_text += "  <input type=""hidden"" name=""roundchallenger"" value=""" & MessageTeamReceive.ToString & """>"
 						Displayed_text += "  <input type=""hidden"" name=""rounddefender"" value=""" & MessageTeamSend.ToString & """ > "
@@ -169,9 +169,9 @@ Partial Public Class Construction
 						Displayed_text += "<a href=""javascript:document.decline.submit()"">Decline</a>"
 						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy").ToString & ".<p>"
 						Return Displayed_text
-					Case 1
+					Case message_responses.Accept
 						Return "You accepted the result."
-					Case 2
+					Case message_responses.Decline
 						Return "You disputed the result."
 				End Select
 		End Select

@@ -58,7 +58,7 @@ Partial Public Class Construction
 
         'Find the last message ID.
         LastMessageID = Data_Base.Get_Latest_MessageID(ServerID, _
-            message_ids.I_will_pick_up_the_phone, _
+            message_ids.Result_sent, _
             CInt(team_one_ID), CInt(team_two_ID))
 
         'Send a thank-you message to the challenger.
@@ -66,18 +66,18 @@ Partial Public Class Construction
         Dim team2_name As String
         team1_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team_one_ID)
         team2_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team_two_ID)
-        Dim msg2 As String = Translate_Message_Response(message_responses.Yeah, _
-            message_ids.I_will_pick_up_the_phone, CInt(team_one_ID), CInt(team_two_ID), 0)
-        Dim msg1 As String = Translate_Message(message_ids.Thank_you, _
+        Dim msg2 As String = Translate_Message_Response(message_responses.Accept, _
+            message_ids.Result_sent, CInt(team_one_ID), CInt(team_two_ID), 0)
+        Dim msg1 As String = Translate_Message(message_ids.Result_accepted, _
             CInt(team_two_ID), CInt(team_one_ID), 0)
         Data_Base.Send_Message_Response(ServerID, CInt(LastMessageID), _
-            message_ids.I_will_pick_up_the_phone, msg2, _
+            message_ids.Result_sent, msg2, _
             CInt(team_one_ID), CInt(team_two_ID), _
-            message_ids.I_will_pick_up_the_phone, _
+            message_ids.Result_sent, _
             msg1 & "<br>" & Html_Encode(team1_name) & " " & score_one.ToString _
             & ", " & Html_Encode(team2_name) & " " & score_two.ToString, _
             Translate_Message_Response(message_responses.No_Response_Needed, _
-            message_ids.Thank_you, CInt(team_two_ID), CInt(team_one_ID), 0), _
+            message_ids.Result_accepted, CInt(team_two_ID), CInt(team_one_ID), 0), _
             Now.AddMinutes(Response_required_time).ToString)
 
         'Increase the ranking score.
@@ -167,20 +167,20 @@ Partial Public Class Construction
 
         'Find the last message ID.
         LastMessageID = Data_Base.Get_Latest_MessageID(ServerID, _
-            message_ids.I_will_pick_up_the_phone, _
+            message_ids.Result_sent, _
             CInt(team_one_ID), CInt(team_two_ID))
 
         'Send a message to the challenger.
-        Dim msg1 As String = Translate_Message_Response(message_responses.No, _
-            message_ids.I_will_pick_up_the_phone, CInt(team_one_ID), CInt(team_two_ID), 0)
-        Dim msg2 As String = Translate_Message(message_ids.Sorry, _
+        Dim msg1 As String = Translate_Message_Response(message_responses.Decline, _
+            message_ids.Result_sent, CInt(team_one_ID), CInt(team_two_ID), 0)
+        Dim msg2 As String = Translate_Message(message_ids.Result_disputed, _
             CInt(team_two_ID), CInt(team_one_ID), 0)
         Dim msg3 As String = Translate_Message_Response(message_responses.No_Response_Needed, _
-            message_ids.Sorry, CInt(team_two_ID), CInt(team_one_ID), 0)
+            message_ids.Result_disputed, CInt(team_two_ID), CInt(team_one_ID), 0)
         Data_Base.Send_Message_Response(ServerID, CInt(LastMessageID), _
-            message_ids.I_will_pick_up_the_phone, msg1, _
+            message_ids.Result_sent, msg1, _
             CInt(team_one_ID), CInt(team_two_ID), _
-            message_ids.I_will_pick_up_the_phone, _
+            message_ids.Result_sent, _
             msg2, _
             msg3, _
             Now.AddMinutes(Response_required_time).ToString)
@@ -457,15 +457,15 @@ Partial Public Class Construction
         End If
 
         'Send welcome message.
-        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Hi, CInt(team_ID), 0, CInt(player_id)), _
-            CInt(team_ID), 0, 0, message_ids.Hi, Now.AddMinutes(Response_required_time).ToString, message_ids.Hi, _
-            Translate_Message_Response(message_responses.No_Response_Needed, 301, 0, 0, CInt(player_id)))
+        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Team_created, CInt(team_ID), 0, CInt(player_id)), _
+            CInt(team_ID), 0, 0, message_ids.Team_created, Now.AddMinutes(Response_required_time).ToString, message_ids.Team_created, _
+            Translate_Message_Response(message_responses.No_Response_Needed, message_ids.Team_created, 0, 0, CInt(player_id)))
 
         'Send welcome message.
-        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Ready_to_have_fun_team_captian, CInt(team_ID), 0, CInt(player_id)), _
-            CInt(team_ID), 0, CInt(player_id), message_ids.Ready_to_have_fun_team_captian, Now.AddMinutes(Response_required_time).ToString, _
-            message_ids.Ready_to_have_fun_team_captian, _
-            Translate_Message_Response(message_responses.No_Response_Needed, 302, 0, 0, CInt(player_id)))
+        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Team_captain, CInt(team_ID), 0, CInt(player_id)), _
+            CInt(team_ID), 0, CInt(player_id), message_ids.Team_captain, Now.AddMinutes(Response_required_time).ToString, _
+            message_ids.Team_captain, _
+            Translate_Message_Response(message_responses.No_Response_Needed, message_ids.Team_captain, 0, 0, CInt(player_id)))
 
         'Create and return the page.
         svr_message = "<h1>Create a new team</h1>" & vbCrLf
@@ -547,10 +547,10 @@ Partial Public Class Construction
         End If
 
         'Notify team captian.
-        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Player_wishes_to_join_the_team, CInt(team), 0, CInt(player_id)), _
-            CInt(team), 0, CInt(player_id), message_ids.Player_wishes_to_join_the_team, Now.AddMinutes(Response_required_time).ToString, _
-            message_ids.Player_wishes_to_join_the_team, _
-            Translate_Message_Response(message_responses.No_Response_Needed, 304, 0, 0, CInt(player_id)))
+        Data_Base.Send_Message(ServerID, Translate_Message(message_ids.Team_add, CInt(team), 0, CInt(player_id)), _
+            CInt(team), 0, CInt(player_id), message_ids.Team_add, Now.AddMinutes(Response_required_time).ToString, _
+            message_ids.Team_add, _
+            Translate_Message_Response(message_responses.No_Response_Needed, message_ids.Team_add, 0, 0, CInt(player_id)))
 
         'Create and return the page.
         svr_message = "<h1>Join a Team</h1>" & vbCrLf
