@@ -436,11 +436,11 @@ Partial Public Class Construction
         Dim Login As String
         Dim Current_Team_ID As String
         Dim Line_Item As String
-        Dim L_prime As Boolean
+        Dim Even_Row As Boolean
         Dim Page_Counter As Integer
 
         Page_Counter = 0
-        L_prime = False
+        Even_Row = False
         PlayerID = Get_Post_Var("playerid", data.Cookie.value)
         Login = Login_valid(data.Cookie)
 
@@ -460,16 +460,16 @@ Partial Public Class Construction
         Dim Ladder_Data As DataSet
         Ladder_Data = Data_Base.Get_Ladder(ServerID)
         For Page_Counter = Ladder_Data.Tables(0).Rows.Count - 1 To 0 Step -1
-            If L_prime = True Then
+            If Even_Row = True Then
                 Line_Item = "  <tr class=""ladder_even"">" & vbCrLf
-                L_prime = False
+                Even_Row = False
             Else
                 Line_Item = "  <tr class=""ladder_odd"">" & vbCrLf
-                L_prime = True
+                Even_Row = True
             End If
             Line_Item &= "    <td>" & (Page_Counter + 1).ToString & "</td>" & vbCrLf
             Line_Item &= "    <td>"
-            Line_Item = pt(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamName"), CInt(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID").ToString), Line_Item) & "</td>" & vbCrLf
+            Line_Item = Team_Link(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamName"), CInt(Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID").ToString), Line_Item) & "</td>" & vbCrLf
             Line_Item &= "    <td>" & Ladder_Data.Tables(0).Rows(Page_Counter).Item("RankingTeamScore").ToString & "</td>" & vbCrLf
             If Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamStatus").Equals("Free") And (Not Login.Equals("failed")) And (Not Login.Equals("admin")) And (Not Games_Pause_Status = True) Then
                 If Current_Team_ID = Ladder_Data.Tables(0).Rows(Page_Counter).Item("TeamID").ToString Then
@@ -505,17 +505,17 @@ Partial Public Class Construction
         Return Page
 
     End Function
-    Private Function pt(ByVal TeamName As String, ByVal TeamID As Integer, Optional ByVal Append_String As String = "") As String
+    Private Function Team_Link(ByVal TeamName As String, ByVal TeamID As Integer, Optional ByVal Append_String As String = "") As String
 
         Dim Form As String
-        Dim imp As String
+        Dim Unique_Suffix As String
 
-        imp = (Now.Ticks).ToString
-        Form = "<form name=""show_team_details_" & TeamID.ToString & imp & """ method=""post"" action=""public_team"">" & vbCrLf
+        Unique_Suffix = (Now.Ticks).ToString
+        Form = "<form name=""show_team_details_" & TeamID.ToString & Unique_Suffix & """ method=""post"" action=""public_team"">" & vbCrLf
         Form &= "  <input type=""hidden"" name=""teamid"" value=""" & TeamID.ToString & """>" & vbCrLf
         Form &= "</form>" & vbCrLf
         Form &= Append_String
-        Form &= "<a href=""javascript:document.show_team_details_" & TeamID.ToString & imp & ".submit()"">" & System.Security.SecurityElement.Escape(TeamName) & "</a>"
+        Form &= "<a href=""javascript:document.show_team_details_" & TeamID.ToString & Unique_Suffix & ".submit()"">" & System.Security.SecurityElement.Escape(TeamName) & "</a>"
 
         Return Form
 
@@ -527,23 +527,23 @@ Partial Public Class Construction
         Dim Data_Base As New Dbase
         Dim Page As String
         Dim Team_Messages As DataSet
-        Dim temp As Boolean
+        Dim Even_Row As Boolean
         Dim Rows_Shown As Integer
         Dim Page_Counter As Integer
 
         Page_Counter = 0
-        temp = False
+        Even_Row = False
         Rows_Shown = 0
         Page = "<table width=""100%"" border=""0"" cellspacing=""0"" cellpadding=""0"">" & vbCrLf
         Team_Messages = Data_Base.Get_All_Messages(TeamID)
         For Page_Counter = 0 To (Team_Messages.Tables(0).Rows.Count - 1)
             If Rows_Shown < number_of_rows Or number_of_rows = 0 Then
-                If temp = True Then
+                If Even_Row = True Then
                     Page &= "  <tr class=""messages_even"">" & vbCrLf
-                    temp = False
+                    Even_Row = False
                 Else
                     Page &= "  <tr class=""messages_odd"">" & vbCrLf
-                    temp = True
+                    Even_Row = True
                 End If
                 Page += "    <td>" + Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageText").ToString + "</td>" + vbCrLf
                 Page += "    <td>" + Team_Messages.Tables(0).Rows(Page_Counter).Item("MessageResponseText").ToString + "</td>" + vbCrLf

@@ -20,13 +20,13 @@ Partial Public Class Construction
 	End Structure
 
 	Private Function Create_Outstanding_Challenge_Messages_Table(ByVal TeamID As Integer) As String
-		Dim test_Database As New Dbase
+		Dim Message_Database As New Dbase
 		Dim new_table, Team_Name_Send, Team_Name_Receive As String
 		Dim Play_Sound As Boolean
 		Dim DataForThisTeam As DataSet
 		Dim x As Integer = 0
 		Play_Sound = False
-		DataForThisTeam = test_Database.Get_All_Outstanding_Challenge_Messages(TeamID)
+		DataForThisTeam = Message_Database.Get_All_Outstanding_Challenge_Messages(TeamID)
 
 		new_table = "<table width=""100%"" border=""0"" cellspacing=""0"" cellpadding=""0"">" & vbCrLf
 		For x = 0 To DataForThisTeam.Tables(0).Rows.Count - 1
@@ -52,7 +52,7 @@ Partial Public Class Construction
 
 	Public Function Translate_Message(ByVal MessageType As Integer, ByVal MessageTeamSend As Integer, ByVal MessageTeamReceive As Integer, ByVal MessagePlayerSend As Integer) As String
 
-		Dim test_Database As New Dbase
+		Dim Message_Database As New Dbase
 		Dim Team_Name_Send, Team_Name_Receive, first_part As String
 
 		Select Case MessageType
@@ -63,31 +63,31 @@ Partial Public Class Construction
 			Case Clsglobals.Message_Type.shutdown
 				Return "Server going down, thanks for playing."
 			Case Clsglobals.Message_Type.Challenged_issued
-				Team_Name_Send = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
-				Team_Name_Receive = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
+				Team_Name_Send = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
+				Team_Name_Receive = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
 				first_part = "Challenge issued to "
-				Return pt(Team_Name_Send, MessageTeamReceive, first_part)
+				Return Team_Link(Team_Name_Send, MessageTeamReceive, first_part)
 			Case Clsglobals.Message_Type.Challenge_made
-				Team_Name_Send = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
-				Team_Name_Receive = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
-				first_part = pt(Team_Name_Send, MessageTeamReceive, "") & " has challenged "
-				Return pt(Team_Name_Receive, MessageTeamSend, first_part) & "."
+				Team_Name_Send = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
+				Team_Name_Receive = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
+				first_part = Team_Link(Team_Name_Send, MessageTeamReceive, "") & " has challenged "
+				Return Team_Link(Team_Name_Receive, MessageTeamSend, first_part) & "."
 			Case Clsglobals.Message_Type.Challenge_accepted
 				Return "Challenge accepted."
 			Case Clsglobals.Message_Type.Challenge_rejected
 				Return "Challenge rejected."
 			Case Clsglobals.Message_Type.Result_sent
-				Team_Name_Send = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
-				Team_Name_Receive = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
-				first_part = pt(Team_Name_Send, MessageTeamReceive, "") & " has entered a result."
+				Team_Name_Send = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
+				Team_Name_Receive = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
+				first_part = Team_Link(Team_Name_Send, MessageTeamReceive, "") & " has entered a result."
 				Return first_part
 			Case Clsglobals.Message_Type.Result_accepted
 				Return "Result accepted.  Your ranking has been adjusted."
 			Case Clsglobals.Message_Type.Result_disputed
-				Team_Name_Send = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
-				Team_Name_Receive = test_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
+				Team_Name_Send = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamReceive)
+				Team_Name_Receive = Message_Database.Get_Team_Name_by_TeamID(ServerID, MessageTeamSend)
 				first_part = "Result is disputed by "
-				Return pt(Team_Name_Receive, MessageTeamSend, first_part) & ", please contact the administrator to resolve the dispute."
+				Return Team_Link(Team_Name_Receive, MessageTeamSend, first_part) & ", please contact the administrator to resolve the dispute."
 			Case Clsglobals.Message_Type.Result_dispute_resolved
 				Return "Result dispute has been resolved.  Your ranking has been adjusted."
 			Case Clsglobals.Message_Type.Challenge_not_answered_reject
@@ -99,16 +99,16 @@ Partial Public Class Construction
 			Case Clsglobals.Message_Type.Team_created
 				Return "Team created."
 			Case Clsglobals.Message_Type.Team_captain
-				Team_Name_Send = test_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
+				Team_Name_Send = Message_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
 				Return Team_Name_Send & " has been appointed Team Capitan."
 			Case Clsglobals.Message_Type.Team_apply
-				Team_Name_Send = test_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
+				Team_Name_Send = Message_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
 				Return Team_Name_Send & " has applied to join your team."
 			Case Clsglobals.Message_Type.Team_add
-				Team_Name_Send = test_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
+				Team_Name_Send = Message_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
 				Return Team_Name_Send & " has been added to your team."
 			Case Clsglobals.Message_Type.Team_kick
-				Team_Name_Send = test_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
+				Team_Name_Send = Message_Database.Get_Player_Name_by_PlayerID(ServerID, MessagePlayerSend)
 				Return Team_Name_Send & " has been kicked from your team."
 			Case Else
 				Return ""
