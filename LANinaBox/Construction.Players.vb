@@ -24,7 +24,7 @@ Partial Public Class Construction
         Else ' team id provided
 
             ' get team info
-            Team_Name_Info = Data_Base.Get_Team2(ServerID, TeamID)
+            Team_Name_Info = Data_Base.Get_Team_by_TeamID(ServerID, TeamID)
             If Team_Name_Info.Tables(0).Rows.Count = 0 Then Return Replace(Me.Create_Standard_Page(data), Replace_String, "<h1>Team</h1><p>" & vbCrLf & "There is no such team.")
 
             ' team name

@@ -614,7 +614,7 @@ Public Class Dbase
 
     End Function
 
-    Public Function Get_Team2(ByVal ServerID As Integer, ByVal TeamID As Integer) As DataSet
+    Public Function Get_Team_by_TeamID(ByVal ServerID As Integer, ByVal TeamID As Integer) As DataSet
 
         With myDb
             .SQL = "SELECT T.TeamName, T.TeamTag, T.TeamCaptain, T.TeamNotes, P.PlayerNick, P.PlayerNotes, R.RankingTeamID "
