@@ -271,12 +271,11 @@ Partial Public Class Construction
 				body += "  <input type=""hidden"" name=""roundid"" value=""" & dispute_data.Tables(0).Rows(index).Item("RoundID").ToString & """>" & vbNewLine
 				body += "</form>" & vbNewLine
 
-				' team2 holds the challenger and team1 the defender. The names are then looked up
-				' crosswise, so each line reads challenger v. defender.
-				team2 = dispute_data.Tables(0).Rows(index).Item("RoundChallenger")
-				team1 = dispute_data.Tables(0).Rows(index).Item("RoundDefender")
-				team1_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team2)
-				team2_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team1)
+				' team1 is the challenger and team2 the defender, so each line reads challenger v. defender.
+				team1 = dispute_data.Tables(0).Rows(index).Item("RoundChallenger")
+				team2 = dispute_data.Tables(0).Rows(index).Item("RoundDefender")
+				team1_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team1)
+				team2_name = Data_Base.Get_Team_Name_by_TeamID(ServerID, team2)
 				body += "<p>" & Encode_html(team1_name) & " v. " & Encode_html(team2_name) & " - "
 				body += "<a href=""javascript:document.dispute" & index.ToString & ".submit()"">RESOLVE</a></p>"
 			Next

@@ -304,7 +304,7 @@ Partial Public Class Construction
             Dim roundchallenger As String = Get_Post_Var("roundchallenger", data.Post_var)
             Dim rounddefender As String = Get_Post_Var("rounddefender", data.Post_var)
 
-            Dim Roundresult_lost As Integer
+            Dim Defender_ranking_score As Integer
             Dim RoundID As String
             Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
@@ -334,8 +334,8 @@ Partial Public Class Construction
                     Data_Base.Change_Team_Status(CInt(roundchallenger), "Free")
                     Data_Base.Change_Team_Status(CInt(rounddefender), "Free")
 
-                    Roundresult_lost = CInt(Data_Base.Get_Ranking_Score(ServerID, CInt(rounddefender)))
-                    Data_Base.Set_Team_RankingScore(ServerID, CInt(rounddefender), Roundresult_lost - 5)
+                    Defender_ranking_score = CInt(Data_Base.Get_Ranking_Score(ServerID, CInt(rounddefender)))
+                    Data_Base.Set_Team_RankingScore(ServerID, CInt(rounddefender), Defender_ranking_score - 5)
 
                     Data_Base.Accept_Result(ServerID, CInt(RoundID))
 
@@ -366,13 +366,13 @@ Partial Public Class Construction
             Dim roundchallenger As String = Get_Post_Var("roundchallenger", data.Post_var)
             Dim rounddefender As String = Get_Post_Var("rounddefender", data.Post_var)
 
-            Dim Roundresult_win As String
-            Dim Roundresult_lost As String
+            Dim Roundresult_challenger As String
+            Dim Roundresult_defender As String
             Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
             'Checking that the result fields are filled
-            Roundresult_win = Get_Post_Var("roundchallengerscore", data.Post_var)
-            Roundresult_lost = Get_Post_Var("rounddefenderscore", data.Post_var)
+            Roundresult_challenger = Get_Post_Var("roundchallengerscore", data.Post_var)
+            Roundresult_defender = Get_Post_Var("rounddefenderscore", data.Post_var)
 
             'Only the two teams of the challenge enter its result
             If roundchallenger.Equals("") Or rounddefender.Equals("") Or Not (playerteam.Equals(roundchallenger) Or playerteam.Equals(rounddefender)) Then
@@ -382,11 +382,11 @@ Partial Public Class Construction
 
             Else
 
-                If (Roundresult_win.Equals("") Or Roundresult_lost.Equals("")) Then
+                If (Roundresult_challenger.Equals("") Or Roundresult_defender.Equals("")) Then
 
                     'Enabling to enter team names
-                    Dim TeamNameWinner As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, roundchallenger)
-                    Dim TeamNameLooser As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, rounddefender)
+                    Dim TeamNameChallenger As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, roundchallenger)
+                    Dim TeamNameDefender As String = Data_Base.Get_Team_Name_by_TeamID(ServerID, rounddefender)
 
                     Enter_Result = "<h1>Enter result</h1>" & vbCrLf
                     Enter_Result = Enter_Result & "<form name=""result"" method=""post"" action=""/enter_result"" >" & vbCrLf
@@ -395,13 +395,13 @@ Partial Public Class Construction
                     Enter_Result = Enter_Result & "       <input type=""hidden"" name=""roundchallenger"" value=""" & Html_Encode(roundchallenger) & """>" & vbCrLf
                     Enter_Result = Enter_Result & "       <input type=""hidden"" name=""rounddefender"" value=""" & Html_Encode(rounddefender) & """>" & vbCrLf
                     Enter_Result = Enter_Result & "    <tr>" & vbCrLf
-                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameWinner) & "</td>" & vbCrLf
+                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameChallenger) & "</td>" & vbCrLf
                     Enter_Result = Enter_Result & "      <td>" & vbCrLf
                     Enter_Result = Enter_Result & "        <input type=""text"" name=""roundchallengerscore"" value=""0"">" & vbCrLf
                     Enter_Result = Enter_Result & "      </td>" & vbCrLf
                     Enter_Result = Enter_Result & "    </tr>" & vbCrLf
                     Enter_Result = Enter_Result & "    <tr>" & vbCrLf
-                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameLooser) & "</td>" & vbCrLf
+                    Enter_Result = Enter_Result & "      <td>" & Html_Encode(TeamNameDefender) & "</td>" & vbCrLf
                     Enter_Result = Enter_Result & "      <td>" & vbCrLf
                     Enter_Result = Enter_Result & "        <input type=""text"" name=""rounddefenderscore"" value=""0"">" & vbCrLf
                     Enter_Result = Enter_Result & "      </td>" & vbCrLf
@@ -426,8 +426,8 @@ Partial Public Class Construction
 
                         Try
                             'Try to accept it as an integer for the entry into the DB
-                            Int(Roundresult_win)
-                            Int(Roundresult_lost)
+                            Int(Roundresult_challenger)
+                            Int(Roundresult_defender)
 
                             Dim latest_messageID As String = Data_Base.Get_Latest_MessageID(ServerID, CodedMessage.challenge_accepted, CInt(rounddefender), CInt(roundchallenger))
 
@@ -441,22 +441,22 @@ Partial Public Class Construction
                             Dim Result_Message As String = Translate_Message(CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0)
 
                             Dim Result As String = Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0) & _
-                                                      "<br>" & Html_Encode(challenger) & " " & Roundresult_win.ToString & _
-                                                      ", " & Html_Encode(defender) & " " & Roundresult_lost.ToString
+                                                      "<br>" & Html_Encode(challenger) & " " & Roundresult_challenger.ToString & _
+                                                      ", " & Html_Encode(defender) & " " & Roundresult_defender.ToString
 
 
                             'Send message_response to the defender & the challenger
                             Data_Base.Send_Message_Response(ServerID, CInt(latest_messageID), CodedMessage.result_entered, Response_Message, CInt(rounddefender), CInt(roundchallenger), CodedMessage.result, Result_Message, Result, Now.AddMinutes(Response_required_time).ToString)
 
 
-                            Data_Base.Enter_Result(ServerID, CInt(RoundID), CInt(Roundresult_win), CInt(Roundresult_lost))
+                            Data_Base.Enter_Result(ServerID, CInt(RoundID), CInt(Roundresult_challenger), CInt(Roundresult_defender))
 
                             Enter_Result = "<h1>Enter result</h1><p>" & vbCrLf
                             Enter_Result = Enter_Result & "Result has been entered. Wait for confirmation before you can challenge again."
                             Enter_Result = Enter_Result & "<p>If the result is not confirmed by " & Format(Now.AddMinutes(CDbl(Data_Base.Get_Server_TTR(ServerID))), "hh:mm tt d MMM yyyy").ToString & ", it is automatically accepted and your team will be free to challenge again."
 
 
-                        Catch exception As System.Exception When Not IsNumeric(Roundresult_win) Or Not IsNumeric(Roundresult_lost)
+                        Catch exception As System.Exception When Not IsNumeric(Roundresult_challenger) Or Not IsNumeric(Roundresult_defender)
 
 
                             Enter_Result = "<h1>Enter result</h1>" & vbCrLf

@@ -81,26 +81,26 @@ Partial Public Class Construction
             Now.AddMinutes(Response_required_time).ToString)
 
         'Increase the ranking score.
-        Dim score3 As Integer, score4 As Integer
+        Dim ranking_score As Integer, ranking_score_two As Integer
         If Val(score_one) > Val(score_two) Then
-            score3 = Data_Base.Get_Ranking_Score(ServerID, _
+            ranking_score = Data_Base.Get_Ranking_Score(ServerID, _
                 CInt(team_one_ID))
             Data_Base.Set_Team_RankingScore(ServerID, _
-                CInt(team_one_ID), score3 + 10)
+                CInt(team_one_ID), ranking_score + 10)
         ElseIf Val(score_one) < Val(score_two) Then
-            score3 = Data_Base.Get_Ranking_Score(ServerID, _
+            ranking_score = Data_Base.Get_Ranking_Score(ServerID, _
                 CInt(team_two_ID))
             Data_Base.Set_Team_RankingScore(ServerID, _
-                CInt(team_two_ID), score3 + 10)
+                CInt(team_two_ID), ranking_score + 10)
         ElseIf Val(score_one) = Val(score_two) Then
-            score3 = Data_Base.Get_Ranking_Score(ServerID, _
+            ranking_score = Data_Base.Get_Ranking_Score(ServerID, _
                 CInt(team_one_ID))
             Data_Base.Set_Team_RankingScore(ServerID, _
-                CInt(team_one_ID), score3 + 5)
-            score4 = Data_Base.Get_Ranking_Score(ServerID, _
+                CInt(team_one_ID), ranking_score + 5)
+            ranking_score_two = Data_Base.Get_Ranking_Score(ServerID, _
                 CInt(team_two_ID))
             Data_Base.Set_Team_RankingScore(ServerID, _
-                CInt(team_two_ID), score4 + 5)
+                CInt(team_two_ID), ranking_score_two + 5)
         End If
 
         'Set both players to free.
