@@ -409,7 +409,7 @@ Partial Public Class Construction
 							' The message id looked up here is not used below.
 							messageid = Data_Base.Get_Latest_MessageID(ServerID, Clsglobals.Message_Type.Result_sent, team1, team2)
 
-							outmessage = Translate_Message(Clsglobals.Message_Type.Result_dispute_resolved, team2, team1, 0) & " " & Encode_html(team1_name) & " " & result1.ToString & ", " & Encode_html(team2_name) & " " & result2.ToString
+							outmessage = Translate_Message(Clsglobals.Message_Type.Result_dispute_resolved, team2, team1, 0) & " " & Encode_html(team1_name) & " " & result1 & ", " & Encode_html(team2_name) & " " & result2
 							inmessage = Translate_Message_Response(message_responses.No_Response_Needed, Clsglobals.Message_Type.Result_dispute_resolved, team2, team1, 0)
 							' Both teams get the same message, one copy in each direction. The
 							' deadline is Response_required_time minutes from now, so a value of
@@ -447,7 +447,7 @@ Partial Public Class Construction
 							body += "<table width=""100"" border=""0"">" & vbNewLine
 							body += "    <tr> " & vbNewLine
 							body += "      <td>" & Encode_html(team1_name) & "</td>" & vbNewLine
-							body += "      <td>" & result1.ToString & "</td>" & vbNewLine
+							body += "      <td>" & result1 & "</td>" & vbNewLine
 							body += "    </tr>" & vbNewLine
 							body += "    <tr> " & vbNewLine
 							body += "      <td>vs</td>" & vbNewLine
@@ -455,7 +455,7 @@ Partial Public Class Construction
 							body += "    </tr>" & vbNewLine
 							body += "    <tr> " & vbNewLine
 							body += "      <td>" & Encode_html(team2_name) & "</td>" & vbNewLine
-							body += "      <td>" & result2.ToString & "</td>" & vbNewLine
+							body += "      <td>" & result2 & "</td>" & vbNewLine
 							body += "    </tr>" & vbNewLine
 							body += "  </table>"
 						Catch When Not IsNumeric(result1) Or Not IsNumeric(result2)
@@ -523,14 +523,14 @@ Partial Public Class Construction
 					counter += 1
 				Next
 			Else
-				Dim pointer As String
+				Dim pointer As Integer
 				' "themename=" is ten characters long, so pointer is the index where the theme
 				' value starts. For "themename=dark.theme&x=1" pointer is 10.
-				pointer = CType(data.Post_var.IndexOf("themename=") + 10, String)
+				pointer = data.Post_var.IndexOf("themename=") + 10
 				' The length runs from pointer to the next "&" found after the first "name=" plus
 				' ten. In the example the first "name=" is at 4, the next "&" after index 14 is at
 				' 20, and 20 - 10 takes the ten characters "dark.theme".
-				new_theme = dePost(data.Post_var.Substring(CType(pointer, Integer), CType(data.Post_var.IndexOf("&", data.Post_var.IndexOf("name=") + 10) - pointer, Integer)))
+				new_theme = dePost(data.Post_var.Substring(pointer, data.Post_var.IndexOf("&", data.Post_var.IndexOf("name=") + 10) - pointer))
 				body = "<h1>Theme</h1>" & vbNewLine
 				If new_theme.Equals("") Then
 					body += "You need to enter the theme directory."

@@ -113,28 +113,28 @@ Partial Public Class Construction
                             timenow = timenow.AddMinutes(timestart - timenow.Minute + Response_required_time)
 
                             Challenge_Team = Challenge_Team & "  <select name=""timedate"">" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(5), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(5), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(10), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(10), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(15), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(15), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(20), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(20), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(25), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(25), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(30), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(30), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(35), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(35), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(40), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(40), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(45), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(45), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(50), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(50), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
-                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(55), "hh:mm tt d MMM yyyy").ToString & """>" & _
-                                Format(timenow.AddMinutes(55), "hh:mm tt d MMM yyyy").ToString & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(5), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(5), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(10), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(10), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(15), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(15), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(20), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(20), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(25), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(25), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(30), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(30), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(35), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(35), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(40), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(40), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(45), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(45), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(50), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(50), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
+                            Challenge_Team = Challenge_Team & "    <option value=""" & Format(timenow.AddMinutes(55), "hh:mm tt d MMM yyyy") & """>" & _
+                                Format(timenow.AddMinutes(55), "hh:mm tt d MMM yyyy") & "</option>" & vbCrLf
                             Challenge_Team = Challenge_Team & "  </select>"
                             Challenge_Team = Challenge_Team & "      </td>" & vbCrLf
                             Challenge_Team = Challenge_Team & "      <td>All games run on Official Time, which is displayed on the left of this page.</td>" & vbCrLf
@@ -441,8 +441,8 @@ Partial Public Class Construction
                             Dim Result_Message As String = Translate_Message(CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0)
 
                             Dim Result As String = Translate_Message_Response(message_responses.No_Response_Needed, CodedMessage.result, CInt(rounddefender), CInt(roundchallenger), 0) & _
-                                                      "<br>" & Html_Encode(challenger) & " " & Roundresult_challenger.ToString & _
-                                                      ", " & Html_Encode(defender) & " " & Roundresult_defender.ToString
+                                                      "<br>" & Html_Encode(challenger) & " " & Roundresult_challenger & _
+                                                      ", " & Html_Encode(defender) & " " & Roundresult_defender
 
 
                             'Send message_response to the defender & the challenger
@@ -453,7 +453,7 @@ Partial Public Class Construction
 
                             Enter_Result = "<h1>Enter result</h1><p>" & vbCrLf
                             Enter_Result = Enter_Result & "Result has been entered. Wait for confirmation before you can challenge again."
-                            Enter_Result = Enter_Result & "<p>If the result is not confirmed by " & Format(Now.AddMinutes(CDbl(Data_Base.Get_Server_TTR(ServerID))), "hh:mm tt d MMM yyyy").ToString & ", it is automatically accepted and your team will be free to challenge again."
+                            Enter_Result = Enter_Result & "<p>If the result is not confirmed by " & Format(Now.AddMinutes(CDbl(Data_Base.Get_Server_TTR(ServerID))), "hh:mm tt d MMM yyyy") & ", it is automatically accepted and your team will be free to challenge again."
 
 
                         Catch exception As System.Exception When Not IsNumeric(Roundresult_challenger) Or Not IsNumeric(Roundresult_defender)

@@ -6,7 +6,7 @@ Partial Public Class Construction
 
         Dim Page As String
 
-        Dim Pause_string As String
+        Dim Pause_start As Integer
         Dim Pause As String
         Dim AdminPassword As String
         Dim Challenge_Time_required As String
@@ -15,9 +15,9 @@ Partial Public Class Construction
         Dim Challenge_Time_required_change As String
         Dim Play_Time_required_change As String
 
-        Pause_string = CStr(data.Post_var.IndexOf("pause=") + 6)
-        If CDbl(Pause_string) <> 5 Then
-            Pause = data.Post_var.Substring(CInt(Pause_string), CInt(data.Post_var.IndexOf("&", data.Post_var.IndexOf("pause=") + 6) - CDbl(Pause_string)))
+        Pause_start = data.Post_var.IndexOf("pause=") + 6
+        If Pause_start <> 5 Then
+            Pause = data.Post_var.Substring(Pause_start, data.Post_var.IndexOf("&", Pause_start) - Pause_start)
         Else : Pause = ""
         End If
 
@@ -452,7 +452,7 @@ Partial Public Class Construction
         Start_Page &= "    <td>Status</td>" & vbCrLf
         Start_Page &= "  </tr>" & vbCrLf
         If PlayerID.Equals("") Then
-            Current_Team_ID = CStr(-1)
+            Current_Team_ID = "-1"
         Else
             Current_Team_ID = Data_Base.Get_Team_ID_by_PlayerID(ServerID, CInt(PlayerID))
         End If

@@ -211,18 +211,18 @@ Partial Public Class Construction
                 ' give user option to create a team
                 answer = answer & "<p>" & vbCrLf
                 answer = answer & "<form name=""new_team"" method=""post"" action=""new_team"">" & vbCrLf
-                answer = answer & "  <input type=""hidden"" name=""player_id"" value=""" & PlayerID.ToString & """>" & vbCrLf
+                answer = answer & "  <input type=""hidden"" name=""player_id"" value=""" & PlayerID & """>" & vbCrLf
                 answer = answer & "</form>" & vbCrLf
                 answer = answer & "<p>Click <a href=""javascript:document.new_team.submit()"">here</a> to create a new team for others to join.</p>"
 
                 ' give user option to join a team
                 answer = answer & "<form name=""join_team"" method=""post"" action=""join_team"">" & vbCrLf
-                answer = answer & "  <input type=""hidden"" name=""player_id"" value=""" & PlayerID.ToString & """>" & vbCrLf
+                answer = answer & "  <input type=""hidden"" name=""player_id"" value=""" & PlayerID & """>" & vbCrLf
                 answer = answer & "</form>" & vbCrLf
                 answer = answer & "<p>Click <a href=""javascript:document.join_team.submit()"">here</a> to join an existing team.</p>"
 
                 ' the new player is logged in, so that creating or joining a team knows who it is
-                Return Replace(Me.Create_Standard_Page(data, "login", New_Session(Name, Passwd1, PlayerID.ToString)), Replace_String, answer)
+                Return Replace(Me.Create_Standard_Page(data, "login", New_Session(Name, Passwd1, PlayerID)), Replace_String, answer)
 
             End If
 

@@ -132,7 +132,7 @@ Partial Public Class Construction
 
 						Displayed_text += "Do you accept the challenge? <a href=""javascript:document.accept.submit()"">Accept</a> / "
 						Displayed_text += "<a href=""javascript:document.decline.submit()"">Decline</a>"
-						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy").ToString & "."
+						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy") & "."
 						Return Displayed_text
 					Case message_responses.Accept
 						Return "You accepted the challenge."
@@ -148,7 +148,7 @@ Partial Public Class Construction
 						Displayed_text += "</form>"
 
 						Displayed_text += "<a href=""javascript:document.result.submit()"">Enter result.</a>"
-						Displayed_text += "<p>You must enter a result by " & Format(Now.AddMinutes(Play_required_time), "hh:mm tt d MMM yyyy").ToString & "."
+						Displayed_text += "<p>You must enter a result by " & Format(Now.AddMinutes(Play_required_time), "hh:mm tt d MMM yyyy") & "."
 						Return Displayed_text
 					Case message_responses.Accept
 						Return "You entered a result."
@@ -167,7 +167,7 @@ Partial Public Class Construction
 
 						Displayed_text += "Do you accept the result? <a href=""javascript:document.accept.submit()"">Accept</a> / "
 						Displayed_text += "<a href=""javascript:document.decline.submit()"">Decline</a>"
-						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy").ToString & ".<p>"
+						Displayed_text += "<p>You must respond by " & Format(Now.AddMinutes(Response_required_time), "hh:mm tt d MMM yyyy") & ".<p>"
 						Return Displayed_text
 					Case message_responses.Accept
 						Return "You accepted the result."
@@ -189,7 +189,7 @@ Partial Public Class Construction
 		playerid = Data_Base.Get_Player_ID(ServerID, login, password)
 
 		If Data_Base.Check_Login(ServerID, login, password) Then
-			Check_login = Standard_Page_HTML_Header & Create_cookie("login", New_Session(login, password, playerid.ToString), "") & _
+			Check_login = Standard_Page_HTML_Header & Create_cookie("login", New_Session(login, password, playerid), "") & _
 			"<html>" & vbCrLf & _
 			"<head>" & vbCrLf & _
 			"<title>" & Site_Name & "</title>" & vbCrLf
@@ -514,12 +514,12 @@ Partial Public Class Construction
 
 	Private Function Get_Post_Var(ByVal var_name As String, ByVal post_vars As String) As String
 		Dim var_Length As Integer
-		Dim var_value_start As String
+		Dim var_value_start As Integer
 		var_Length = var_name.Length + 1
 		var_value_start = post_vars.IndexOf(var_name) + var_Length
 		var_name += "="
-		If CDbl(var_value_start) <> var_Length - 1 Then
-			Get_Post_Var = dePost(post_vars.Substring(CInt(var_value_start), post_vars.IndexOf("&", post_vars.IndexOf(var_name) + var_Length) - CDbl(var_value_start)))
+		If var_value_start <> var_Length - 1 Then
+			Get_Post_Var = dePost(post_vars.Substring(var_value_start, post_vars.IndexOf("&", post_vars.IndexOf(var_name) + var_Length) - var_value_start))
 		Else
 			Get_Post_Var = ""
 		End If

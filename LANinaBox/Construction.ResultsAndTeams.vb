@@ -74,8 +74,8 @@ Partial Public Class Construction
             message_ids.Result_sent, msg2, _
             CInt(team_one_ID), CInt(team_two_ID), _
             message_ids.Result_sent, _
-            msg1 & "<br>" & Html_Encode(team1_name) & " " & score_one.ToString _
-            & ", " & Html_Encode(team2_name) & " " & score_two.ToString, _
+            msg1 & "<br>" & Html_Encode(team1_name) & " " & score_one _
+            & ", " & Html_Encode(team2_name) & " " & score_two, _
             Translate_Message_Response(message_responses.No_Response_Needed, _
             message_ids.Result_accepted, CInt(team_two_ID), CInt(team_one_ID), 0), _
             Now.AddMinutes(Response_required_time).ToString)
