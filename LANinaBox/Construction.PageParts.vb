@@ -409,7 +409,7 @@ Partial Public Class Construction
             Page &= "<table width=""250"" border=""0"" cellspacing=""0"" cellpadding=""0"">" & vbCrLf
 
             For Counter = 0 To Server_List.Tables("Servers").Rows.Count - 1
-                If Server_List.Tables("Servers").Rows(Counter).Item(4) = "Running" Then
+                If Server_List.Tables("Servers").Rows(Counter).Item("ServerStatus") = "Running" Then
                     Page &= "  <tr> " & vbCrLf
                     Page += "    <td><center><a href=""http://" + Site_IP_Address + ":" + Server_List.Tables("Servers").Rows(Counter).Item(2) + "/home"">" + Server_List.Tables("Servers").Rows(Counter).Item(1) + "</a></center></td>" + vbCrLf
                     Page &= "  </tr>" & vbCrLf
