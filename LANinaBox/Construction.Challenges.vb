@@ -221,7 +221,7 @@ Partial Public Class Construction
             Dim roundchallenger As String = Get_Post_Var("roundchallenger", data.Post_var)
             Dim rounddefender As String = Get_Post_Var("rounddefender", data.Post_var)
 
-            Dim RoundID As String
+            Dim Pending_Games As String
             Dim roundtime As DateTime
             Dim playerteam As String = Data_Base.Get_Team_ID_by_PlayerID(ServerID, Val(Get_Post_Var("playerid", data.Cookie.value)))
 
@@ -247,13 +247,13 @@ Partial Public Class Construction
                     roundtime = CDate(dataset.Tables(0).Rows(0).Item("RoundTime").ToString)
 
                     'Check that the challenge still exists
-                    RoundID = Data_Base.Get_Number_of_Pending_Games(ServerID, CInt(roundchallenger), CInt(rounddefender))
-                    If RoundID.Equals("") Then
+                    Pending_Games = Data_Base.Get_Number_of_Pending_Games(ServerID, CInt(roundchallenger), CInt(rounddefender))
+                    If Pending_Games.Equals("") Then
 
                         Accept_Challenge = "<h1>Challenge accepted</h1>" & vbCrLf
                         Accept_Challenge = Accept_Challenge & "There is no challenge to accept.  Check that someone hasn't already accepted or declined this challenge or a default result has been entered."
 
-                    ElseIf CDbl(RoundID) > 1 Then
+                    ElseIf CDbl(Pending_Games) > 1 Then
                         'This should only happen in testing, but it can be handy
 
                         Accept_Challenge = "<h1>Challenge accepted</h1>" & vbCrLf
